@@ -55,6 +55,10 @@ Public Class GNetPlusBufferReceiver
                         Case &H1
                             iAction = OnReceivedConstants.OnReceived_SOH
                             m_oPackage.ClearPackage()
+                            ' Candidates from a packet already finished belong to no packet now.
+                            oTestPackage = New GNetPlusPackage() {}
+                            iTempStartIndex = New Integer() {}
+                            iTestLowIndex = 0
                             bSuccess = m_oPackage.GNetPlusAppend(bBuffer(iCount))
                             ' Start positions include iLastStartIndex, which is carried over when
                             ' a packet is still open at the end of a call.
@@ -130,13 +134,13 @@ Public Class GNetPlusBufferReceiver
                                     bSuccess = oTestPackage(iIndex).GNetPlusFill(oTestPackage(iIndex).getBuffer, False)
                                     If bSuccess Then
                                         If Not m_oReplyPackage.bReceived Then
-                                            m_oReplyPackage.GNetPlusFill(m_oPackage.getBuffer, False)
+                                            m_oReplyPackage.GNetPlusFill(oTestPackage(iIndex).getBuffer, False)
                                             m_oReplyPackage.bCheckSum = True
                                             m_oReplyPackage.bReceived = True
                                         End If
                                         ReDim Preserve m_oReplyPackages(m_oReplyPackages.Length)
                                         m_oReplyPackages(m_oReplyPackages.Length - 1) = New GNetPlusPackage
-                                        m_oReplyPackages(m_oReplyPackages.Length - 1).GNetPlusFill(m_oPackage.getBuffer, False)
+                                        m_oReplyPackages(m_oReplyPackages.Length - 1).GNetPlusFill(oTestPackage(iIndex).getBuffer, False)
                                         m_oReplyPackages(m_oReplyPackages.Length - 1).bCheckSum = True
                                         m_oReplyPackages(m_oReplyPackages.Length - 1).bReceived = True
                                         bReceived = True

@@ -127,6 +127,11 @@ Partial Public MustInherit Class clsCommPort
 
 #End Region
 
+    ''' <summary>
+    ''' Hands a port event to doCommAnalyze on the thread the platform class chooses.
+    ''' </summary>
+    Protected MustOverride Sub PostEvent(ByVal iCommEvent As ICommunicationPort.CommEventConstants)
+
 #Region "CreateObject"
     Public Sub New()
         ' The port starts on COM1 with no handshake until PortName or CommPort changes it.
