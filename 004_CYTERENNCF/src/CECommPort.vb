@@ -276,7 +276,7 @@ Public Class CECommPort
         If (InStr(szCommPort, ":") <= 0) Then szCommPort &= ":"
         ' Refreshes the cached list when its count differs from what the framework reports.
         ' The lookup below reads the registry directly either way.
-        If (m_iPortsCount <> IO.Ports.SerialPort.GetPortNames.Length) Then
+        If (m_iPortsCount <> System.IO.Ports.SerialPort.GetPortNames.Length) Then
             NumOfPorts()
         End If
         ' Look for active devices that match the class ID

@@ -285,6 +285,31 @@ Partial Public Class GNetPlus
         Return m_oRealCommPort.NumOfPorts()
     End Function
 
+    ''' <summary>
+    ''' The names of the ports NumOfPorts lists: the COM ports, then the configured TCP ports.
+    ''' </summary>
+    Public Function EnumCommPortEx() As String()
+        Dim szPorts(NumOfPorts() - 1) As String
+        For i As Integer = 0 To szPorts.Length - 1
+            szPorts(i) = m_oRealCommPort.EnumCommPort(i)
+        Next
+        Return szPorts
+    End Function
+
+    Public Property IsMonitorIO() As Boolean
+        Get
+            Return m_oRealCommPort.IsMonitorIO
+        End Get
+        Set(ByVal Value As Boolean)
+            m_oRealCommPort.IsMonitorIO = Value
+        End Set
+    End Property
+
+    Public Event OnMonitor(ByRef oSender As CYTEREN.IO.ISerialPort, ByVal iEvent As CYTEREN.IO.ISerialPort.CommMonitorEventConstants, ByRef bBuffer() As Byte)
+    Private Sub m_oRealCommPort_OnMonitor(ByRef oSender As CYTEREN.IO.ISerialPort, ByVal iEvent As CYTEREN.IO.ISerialPort.CommMonitorEventConstants, ByRef bBuffer() As Byte) Handles m_oRealCommPort.OnMonitor
+        RaiseEvent OnMonitor(oSender, iEvent, bBuffer)
+    End Sub
+
     Public Overloads Function NumOfPorts(ByVal PortFilter As String) As Integer
         Return m_oRealCommPort.NumOfPorts(PortFilter)
     End Function
@@ -334,7 +359,7 @@ Partial Public Class GNetPlus
 
 #Region "Private Member "
 
-    Private m_oRealCommPort As clsCommPort
+    Private WithEvents m_oRealCommPort As clsCommPort
     Private m_oClass As String
 
 

@@ -453,6 +453,12 @@ Public Class GNetPlusProtocol
         Return m_bCheckLostByte(m_tGNetPlus.getData(Value))
     End Function
 
+    ''' <summary>
+    ''' The data length of the last reply.
+    ''' </summary>
+    Public Function GetReplyValueSize() As Integer
+        Return m_tGNetPlus.DataLength
+    End Function
     'Return the Reply Count, Start from 0, 
     Public Function GetReplyValuesCount() As Integer
         Return m_oReceiver.ReplyCount()
@@ -1102,9 +1108,9 @@ Public Class GNetPlusProtocol
         GNetErrorCode = m_iGNetErrorCode
     End Function
 
-    Public Event OnComm()
-    Private Sub m_oCommPort_OnComm() Handles m_oCommPort.OnComm
-        RaiseEvent OnComm()
+    Public Event OnComm(ByRef oSender As CYTEREN.IO.ISerialPort, ByVal iCommEvent As ICommunicationPort.CommEventConstants)
+    Private Sub m_oCommPort_OnComm(ByRef oSender As CYTEREN.IO.ISerialPort, ByVal iCommEvent As ICommunicationPort.CommEventConstants) Handles m_oCommPort.OnComm
+        RaiseEvent OnComm(oSender, iCommEvent)
     End Sub
     Public Event OnGNetPlus(ByVal lEvent As Long)
     Public Event OnGNetEvent(ByVal szEvent As String)

@@ -3,7 +3,7 @@
 ''' data and for port plug and removal.
 ''' </summary>
 Public Interface ICommunicationPort
-    Delegate Sub OnCommEventHandler()
+    Delegate Sub OnCommEventHandler(ByRef oSender As CYTEREN.IO.ISerialPort, ByVal iCommEvent As CommEventConstants)
 	Delegate Sub OnPortEventHandler(ByVal iAction As CommPortEventConstants, ByVal CommPort As Short)
 
 	Property CommPort() As Short
@@ -42,6 +42,7 @@ Public Interface ICommunicationPort
         comEvCD = 5
         comEvRing = 6
         comEvEOF = 7
+        cpCommDetect = 8
         comEvPower = 256
     End Enum
     ''' <summary>
@@ -51,6 +52,7 @@ Public Interface ICommunicationPort
         comEvRemove = 0
         comEvPlugin = 1
         comEvRemoveClosed = 2
+        cpEndOpen = 3
     End Enum
 
 End Interface

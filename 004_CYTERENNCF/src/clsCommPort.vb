@@ -6,13 +6,13 @@ Imports System.ComponentModel
 
 
 Partial Public MustInherit Class clsCommPort
-    Implements ICommunicationPort
+    Implements CYTEREN.IO.ISerialPort
 
     ''' <summary>
     ''' Base for the platform ports. It wraps one SerialPort, forwards its events through
     ''' PostEvent and keeps received bytes in m_bRxBuffer for the protocol layer.
     ''' </summary>
-    Protected WithEvents m_oSerialPort As IO.Ports.SerialPort
+    Protected WithEvents m_oSerialPort As System.IO.Ports.SerialPort
         ''' <summary>
         ''' This handler runs on the SerialPort event thread, not the caller's thread. It only
         ''' posts comEvReceive; reading the port happens later in doCommAnalyze.
@@ -25,11 +25,11 @@ Partial Public MustInherit Class clsCommPort
             ' A VB Case does not fall through. The empty Frame, Overrun, RXOver and RXParity
             ' cases raise nothing, and only TXFull is reported.
             Select Case e.EventType
-                Case IO.Ports.SerialError.Frame
-                Case IO.Ports.SerialError.Overrun
-                Case IO.Ports.SerialError.RXOver
-                Case IO.Ports.SerialError.RXParity
-                Case IO.Ports.SerialError.TXFull
+                Case System.IO.Ports.SerialError.Frame
+                Case System.IO.Ports.SerialError.Overrun
+                Case System.IO.Ports.SerialError.RXOver
+                Case System.IO.Ports.SerialError.RXParity
+                Case System.IO.Ports.SerialError.TXFull
                     Call PostEvent(ICommunicationPort.CommEventConstants.comEventTxFull)
             End Select
 
@@ -39,14 +39,14 @@ Partial Public MustInherit Class clsCommPort
         Private Sub m_oSerialPort_PinChanged(ByVal sender As Object, ByVal e As System.IO.Ports.SerialPinChangedEventArgs) Handles m_oSerialPort.PinChanged
             Select Case e.EventType
                 ' Break is matched and ignored, the same as the empty cases above.
-                Case IO.Ports.SerialPinChange.Break
-                Case IO.Ports.SerialPinChange.CDChanged
+                Case System.IO.Ports.SerialPinChange.Break
+                Case System.IO.Ports.SerialPinChange.CDChanged
                     Call PostEvent(ICommunicationPort.CommEventConstants.comEvCD)
-                Case IO.Ports.SerialPinChange.CtsChanged
+                Case System.IO.Ports.SerialPinChange.CtsChanged
                     Call PostEvent(ICommunicationPort.CommEventConstants.comEvCTS)
-                Case IO.Ports.SerialPinChange.DsrChanged
+                Case System.IO.Ports.SerialPinChange.DsrChanged
                     Call PostEvent(ICommunicationPort.CommEventConstants.comEvDSR)
-                Case IO.Ports.SerialPinChange.Ring
+                Case System.IO.Ports.SerialPinChange.Ring
                     ' The ring state starts False and flips on every ring notification, so it
                     ' only tracks the ring line if no notification is lost.
                     m_bRingHolding = Not m_bRingHolding
@@ -61,14 +61,14 @@ Partial Public MustInherit Class clsCommPort
         
 
         ''' <summary>
-        ''' Each member equals the matching IO.Ports.Handshake value, so Handshaking can cast
+        ''' Each member equals the matching System.IO.Ports.Handshake value, so Handshaking can cast
         ''' either way without a lookup.
         ''' </summary>
         Enum HandshakeConstants
-            comNone = IO.Ports.Handshake.None
-            comXonXoff = IO.Ports.Handshake.XOnXOff
-            comRtsCts = IO.Ports.Handshake.RequestToSend
-            comBoth = IO.Ports.Handshake.RequestToSendXOnXOff
+            comNone = System.IO.Ports.Handshake.None
+            comXonXoff = System.IO.Ports.Handshake.XOnXOff
+            comRtsCts = System.IO.Ports.Handshake.RequestToSend
+            comBoth = System.IO.Ports.Handshake.RequestToSendXOnXOff
         End Enum
 
 
@@ -104,7 +104,7 @@ Partial Public MustInherit Class clsCommPort
     ''' of Timer seconds times 1000.
     ''' </summary>
     Private m_oTimeOut As Integer
-    Private m_iHandshaking As IO.Ports.Handshake = IO.Ports.Handshake.None 'don't use Handshake.RequestToSendXOnXOff. It will replace DtrEnable by RtsEnable and never true
+    Private m_iHandshaking As System.IO.Ports.Handshake = System.IO.Ports.Handshake.None 'don't use Handshake.RequestToSendXOnXOff. It will replace DtrEnable by RtsEnable and never true
     ''' <summary>
     ''' Re-entry counter for the receive path. Receives are read only while it is 0.
     ''' </summary>
@@ -125,6 +125,14 @@ Partial Public MustInherit Class clsCommPort
     ''' </summary>
     Protected m_szPortNames(256) As String
 
+    ''' <summary>
+    ''' The connection while a port named TCP:host:port is open, and the bytes it received that
+    ''' doCommAnalyze has not read yet.
+    ''' </summary>
+    Private m_oTcp As System.Net.Sockets.TcpClient
+    Private ReadOnly m_oTcpRx As New List(Of Byte)
+    Private m_bMonitorIO As Boolean
+
 #End Region
 
     ''' <summary>
@@ -135,8 +143,8 @@ Partial Public MustInherit Class clsCommPort
 #Region "CreateObject"
     Public Sub New()
         ' The port starts on COM1 with no handshake until PortName or CommPort changes it.
-        m_oSerialPort = New IO.Ports.SerialPort("COM1")
-        m_oSerialPort.Handshake = IO.Ports.Handshake.None
+        m_oSerialPort = New System.IO.Ports.SerialPort("COM1")
+        m_oSerialPort.Handshake = System.IO.Ports.Handshake.None
 
     End Sub
 
@@ -202,7 +210,85 @@ Partial Public MustInherit Class clsCommPort
         End Get
     End Property
 
-    Public Event OnComm() Implements ICommunicationPort.OnComm
+    Public Event OnComm As ICommunicationPort.OnCommEventHandler Implements ICommunicationPort.OnComm
+    Public Event OnMonitor(ByRef oSender As CYTEREN.IO.ISerialPort, ByVal iEvent As CYTEREN.IO.ISerialPort.CommMonitorEventConstants, ByRef bBuffer() As Byte) Implements CYTEREN.IO.ISerialPort.OnMonitor
+
+    Public Property IsMonitorIO() As Boolean Implements CYTEREN.IO.ISerialPort.IsMonitorIO
+        Get
+            Return m_bMonitorIO
+        End Get
+        Set(ByVal Value As Boolean)
+            m_bMonitorIO = Value
+        End Set
+    End Property
+
+    Private Sub RaiseOnMonitor(ByVal iEvent As CYTEREN.IO.ISerialPort.CommMonitorEventConstants, ByVal bBuffer() As Byte)
+        If m_bMonitorIO Then RaiseEvent OnMonitor(Me, iEvent, bBuffer)
+    End Sub
+
+    Private Function IsTcpName() As Boolean
+        Return m_oSerialPort.PortName.StartsWith("TCP:", StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' Connects to host:port of a TCP:host:port name; a thread then queues what arrives and
+    ''' posts comEvReceive, as the serial port's DataReceived does.
+    ''' </summary>
+    Private Sub OpenTcp()
+        Dim szParts() As String = m_oSerialPort.PortName.Split(":"c)
+        Dim oTcp As New System.Net.Sockets.TcpClient
+        oTcp.Connect(szParts(1), CInt(szParts(2)))
+        oTcp.NoDelay = True
+        SyncLock m_oTcpRx
+            m_oTcpRx.Clear()
+        End SyncLock
+        m_oTcp = oTcp
+        Dim oThread As New Thread(AddressOf TcpReceive)
+        oThread.IsBackground = True
+        oThread.Start(oTcp)
+    End Sub
+
+    Private Sub TcpReceive(ByVal oClient As Object)
+        Dim oTcp As System.Net.Sockets.TcpClient = CType(oClient, System.Net.Sockets.TcpClient)
+        Dim bBuf(4095) As Byte
+        Dim iCount As Integer
+        Try
+            Do
+                iCount = oTcp.GetStream().Read(bBuf, 0, bBuf.Length)
+                If iCount <= 0 Then Exit Do
+                SyncLock m_oTcpRx
+                    m_oTcpRx.AddRange(bBuf.Take(iCount))
+                End SyncLock
+                Call PostEvent(ICommunicationPort.CommEventConstants.comEvReceive)
+            Loop
+        Catch ex As Exception
+        End Try
+        ' The other end closed the connection: the port is closed.
+        If m_oTcp Is oTcp Then
+            m_oTcp = Nothing
+            oTcp.Close()
+        End If
+    End Sub
+
+    Private Function BytesToRead() As Integer
+        If m_oTcp IsNot Nothing Then
+            SyncLock m_oTcpRx
+                Return m_oTcpRx.Count
+            End SyncLock
+        End If
+        Return m_oSerialPort.BytesToRead
+    End Function
+
+    Private Sub ReadBytes(ByVal bBuffer() As Byte)
+        If m_oTcp IsNot Nothing Then
+            SyncLock m_oTcpRx
+                m_oTcpRx.CopyTo(0, bBuffer, 0, bBuffer.Length)
+                m_oTcpRx.RemoveRange(0, bBuffer.Length)
+            End SyncLock
+        Else
+            m_oSerialPort.Read(bBuffer, 0, bBuffer.Length)
+        End If
+    End Sub
 
     Public Event OnPort(ByVal iAction As ICommunicationPort.CommPortEventConstants, ByVal CommPort As Short) Implements ICommunicationPort.OnPort
 
@@ -248,7 +334,16 @@ Partial Public MustInherit Class clsCommPort
                 bData = False
             End If
 
-            If (m_oSerialPort.IsOpen) Then
+            If bData Then RaiseOnMonitor(CYTEREN.IO.ISerialPort.CommMonitorEventConstants.ComRequest, SendBytes)
+            If m_oTcp IsNot Nothing Then
+                Try
+                    If (bData) Then
+                        m_oTcp.GetStream().Write(SendBytes, 0, SendBytes.Length)
+                    End If
+                Catch ex As Exception
+                    m_oLastError = ex
+                End Try
+            ElseIf (m_oSerialPort.IsOpen) Then
                 Try
                     If (bData) Then
                         m_oSerialPort.Write(SendBytes, 0, SendBytes.Length)
@@ -263,13 +358,20 @@ Partial Public MustInherit Class clsCommPort
 
     Public Property PortOpen() As Boolean Implements ICommunicationPort.PortOpen
         Get
-            PortOpen = m_oSerialPort.IsOpen
+            PortOpen = m_oTcp IsNot Nothing OrElse m_oSerialPort.IsOpen
         End Get
 
         Set(ByVal Value As Boolean)
             m_oLastError = Nothing
+            If Not Value Then RaiseOnMonitor(CYTEREN.IO.ISerialPort.CommMonitorEventConstants.ComPortClosing, New Byte() {0})
             Try
-                If Value Then
+                If m_oTcp IsNot Nothing Then
+                    m_oTcp.Close()
+                    m_oTcp = Nothing
+                End If
+                If Value AndAlso IsTcpName() Then
+                    OpenTcp()
+                ElseIf Value Then
                     ' Opening an already open port closes it first and waits 50 ms before
                     ' opening again.
                     If (m_oSerialPort.IsOpen) Then
@@ -302,6 +404,12 @@ Partial Public MustInherit Class clsCommPort
             Catch ex As Exception
                 m_oLastError = ex
             End Try
+            If Value Then
+                RaiseOnMonitor(CYTEREN.IO.ISerialPort.CommMonitorEventConstants.ComPortOpen, New Byte() {CByte(IIf(PortOpen, 1, 0))})
+                If PortOpen Then RaiseOnPort(ICommunicationPort.CommPortEventConstants.cpEndOpen, CommPort)
+            Else
+                RaiseOnMonitor(CYTEREN.IO.ISerialPort.CommMonitorEventConstants.ComPortClose, New Byte() {CByte(IIf(PortOpen, 0, 1))})
+            End If
         End Set
     End Property
 
@@ -317,15 +425,15 @@ Partial Public MustInherit Class clsCommPort
                 ' bits.
                 sbSetting.Append(.BaudRate)
                 Select Case .Parity
-                    Case IO.Ports.Parity.Even
+                    Case System.IO.Ports.Parity.Even
                         sbSetting.Append(",E,")
-                    Case IO.Ports.Parity.Mark
+                    Case System.IO.Ports.Parity.Mark
                         sbSetting.Append(",M,")
-                    Case IO.Ports.Parity.None
+                    Case System.IO.Ports.Parity.None
                         sbSetting = sbSetting.Append(",N,")
-                    Case IO.Ports.Parity.Odd
+                    Case System.IO.Ports.Parity.Odd
                         sbSetting = sbSetting.Append(",O,")
-                    Case IO.Ports.Parity.Space
+                    Case System.IO.Ports.Parity.Space
                         sbSetting = sbSetting.Append(",S,")
                     Case Else
                         bFail = True
@@ -338,11 +446,11 @@ Partial Public MustInherit Class clsCommPort
 
                 'Stop bit
                 Select Case .StopBits
-                    Case IO.Ports.StopBits.One
+                    Case System.IO.Ports.StopBits.One
                         sbSetting.Append(",1")
-                    Case IO.Ports.StopBits.OnePointFive
+                    Case System.IO.Ports.StopBits.OnePointFive
                         sbSetting.Append(",1.5")
-                    Case IO.Ports.StopBits.Two
+                    Case System.IO.Ports.StopBits.Two
                         sbSetting.Append(",2")
                     Case Else
 
@@ -380,11 +488,11 @@ Partial Public MustInherit Class clsCommPort
                             Select Case dTemp
 
                                 Case 1
-                                    .StopBits = IO.Ports.StopBits.One
+                                    .StopBits = System.IO.Ports.StopBits.One
                                 Case 1.5
-                                    .StopBits = IO.Ports.StopBits.OnePointFive
+                                    .StopBits = System.IO.Ports.StopBits.OnePointFive
                                 Case 2
-                                    .StopBits = IO.Ports.StopBits.Two
+                                    .StopBits = System.IO.Ports.StopBits.Two
 
                                 Case 4 To 8
                                     .DataBits = CByte(dTemp)
@@ -398,23 +506,23 @@ Partial Public MustInherit Class clsCommPort
                             Select Case Left(A(I).ToUpper, 1)
                                 Case "E"
 
-                                    .Parity = IO.Ports.Parity.Even
+                                    .Parity = System.IO.Ports.Parity.Even
                                 Case "M"
 
-                                    .Parity = IO.Ports.Parity.Mark
+                                    .Parity = System.IO.Ports.Parity.Mark
 
                                 Case "N"
 
-                                    .Parity = IO.Ports.Parity.None
+                                    .Parity = System.IO.Ports.Parity.None
 
                                 Case "O"
 
-                                    .Parity = IO.Ports.Parity.Odd
+                                    .Parity = System.IO.Ports.Parity.Odd
 
 
                                 Case "S"
 
-                                    .Parity = IO.Ports.Parity.Space
+                                    .Parity = System.IO.Ports.Parity.Space
 
                             End Select
 
@@ -471,8 +579,8 @@ Partial Public MustInherit Class clsCommPort
         Set(ByVal Value As HandshakeConstants)
             ' The port and the stored copy are set together so the getter reports what the
             ' port uses.
-            m_oSerialPort.Handshake = CType(Value, IO.Ports.Handshake)
-            m_iHandshaking = CType(Value, IO.Ports.Handshake)
+            m_oSerialPort.Handshake = CType(Value, System.IO.Ports.Handshake)
+            m_iHandshaking = CType(Value, System.IO.Ports.Handshake)
         End Set
     End Property
 
@@ -498,18 +606,19 @@ Partial Public MustInherit Class clsCommPort
                     iReadCount = m_iInBufferSize
                 End If
                 With m_oSerialPort
-                    If .IsOpen Then
+                    If PortOpen Then
                         ''something wrong the BytesToRead can't be negative number
                         ''may be SP.dispose happend before the end of doCommAnalyze.
                         ''just prevent the problem
-                        If .BytesToRead > 0 And m_iEnterDataReceived = 0 Then
+                        If BytesToRead() > 0 And m_iEnterDataReceived = 0 Then
                             m_iEnterDataReceived = m_iEnterDataReceived + 1
                             If m_bReSyncGNetPackage OrElse Math.Abs(m_dblLastReceivedTime - Microsoft.VisualBasic.DateAndTime.Timer) * 1000 >= m_oTimeOut Then
                                 m_bReSyncGNetPackage = False
                             End If
-                            ReDim bRxDataTemp(.BytesToRead - 1)
+                            ReDim bRxDataTemp(BytesToRead() - 1)
 
-                            .Read(bRxDataTemp, 0, bRxDataTemp.Length)
+                            ReadBytes(bRxDataTemp)
+                            RaiseOnMonitor(CYTEREN.IO.ISerialPort.CommMonitorEventConstants.ComAnswer, bRxDataTemp)
 
                             ' The receiver always gets the whole chunk; the m_iRxMaxLen cap
                             ' applies only to m_bRxBuffer.
@@ -551,7 +660,7 @@ Partial Public MustInherit Class clsCommPort
 
                                 ' OnComm is raised only after m_bRxBuffer holds the new bytes,
                                 ' so handlers can take them at once.
-                                RaiseEvent OnComm()
+                                RaiseEvent OnComm(Me, m_iCommEvent)
                             End If
 
                             ' The time and counter updates are skipped if the read above
@@ -559,7 +668,7 @@ Partial Public MustInherit Class clsCommPort
                             m_dblLastReceivedTime = Microsoft.VisualBasic.DateAndTime.Timer
                             m_iEnterDataReceived = m_iEnterDataReceived - 1
                         Else
-                            Debug.WriteLine("Don't Enter IF (.BytesToRead<=0) : " & .BytesToRead)
+                            Debug.WriteLine("Don't Enter IF (.BytesToRead<=0) : " & BytesToRead())
                         End If
 
                     End If
@@ -568,7 +677,7 @@ Partial Public MustInherit Class clsCommPort
             Case Else
                 ' Every event except receive is only recorded and passed on through OnComm.
                 m_iCommEvent = iCommEvent
-                RaiseEvent OnComm()
+                RaiseEvent OnComm(Me, m_iCommEvent)
 
         End Select
     End Sub
@@ -776,6 +885,16 @@ Partial Public MustInherit Class clsCommPort
                 Next j
             Next i
         End If
+
+        ' After the COM ports come the TCP ports that the program's config names, as
+        ' TCP:host:port entries separated by ";" under the setting TcpPorts.
+        For Each sPortName In (System.Configuration.ConfigurationManager.AppSettings("TcpPorts") & "").Split(";"c)
+            If sPortName.Trim().Length > 0 Then
+                m_nPorts(m_iPortsCount) = 0
+                m_szPortNames(m_iPortsCount) = sPortName.Trim()
+                m_iPortsCount += 1
+            End If
+        Next
 
         NumOfPorts = m_iPortsCount
     End Function

@@ -1,6 +1,8 @@
 Imports CYTEREN.NCF
 Imports Xunit
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class ProtocolTests
     Private Const ACK As Byte = &H6
     Private Const NAK As Byte = &H15
