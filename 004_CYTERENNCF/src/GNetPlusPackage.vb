@@ -199,6 +199,7 @@ Public Class GNetPlusPackage
         If iLength = -1 Then iLength = m_bDatas.Length
         m_bLostByte = iLength > m_bDatas.Length
         If m_bLostByte Then Return False
+        If iLength = 0 Then Return True
         If Value Is Nothing Then
             ReDim Value(iStart + iLength - 1)
         ElseIf Value.Length < iStart + iLength Then

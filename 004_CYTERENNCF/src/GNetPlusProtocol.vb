@@ -137,6 +137,7 @@ Public Class GNetPlusProtocol
     '一次傳輸的最大值才Buffer Size
     Private m_iGNetPlusBufferSize As Integer = &H80
     Private m_oLastError As Exception
+    Private m_oQueryThread As System.Threading.Thread
     ''' <summary>
     ''' Leaves the port unset, so setCommPort must be called before any Query.
     ''' </summary>
@@ -162,7 +163,14 @@ Public Class GNetPlusProtocol
     End Sub
     Public Sub GNetCancel(Optional ByVal bWithoutCMD As Boolean = False)
         m_bGNetPlus_Cancel = True
-        If bWithoutCMD = False Then
+        If bWithoutCMD = False AndAlso m_iBusy <> 0 AndAlso m_oQueryThread Is System.Threading.Thread.CurrentThread Then
+            ' Called from inside the running Query (through its DoEvents), which cannot end while
+            ' this waits: the cancel goes out at once, and that Query ends on the flag.
+            Dim oCMD As New GNetPlusPackage
+            oCMD.Address = m_bCurAddr
+            oCMD.QueryFunc = 27
+            m_oCommPort.Output = oCMD.getBuffer()
+        ElseIf bWithoutCMD = False Then
             ' The flag is set again on every pass because a Query starting in between clears it.
             ' The loop waits until no Query is running.
             Do While (m_iBusy <> 0)
@@ -277,6 +285,7 @@ Public Class GNetPlusProtocol
         Dim ti As Integer
         'iBusy=-1 is reentry
         m_iBusy += 1
+        If m_iBusy = 1 Then m_oQueryThread = System.Threading.Thread.CurrentThread
         m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK
         '1: Port Open
         If m_oCommPort.PortOpen = False Then
@@ -458,6 +467,12 @@ Public Class GNetPlusProtocol
     ''' </summary>
     Public Function GetReplyValueSize() As Integer
         Return m_tGNetPlus.DataLength
+    End Function
+    ''' <summary>
+    ''' The receiver's reply at index, or Nothing.
+    ''' </summary>
+    Protected Function GetReplyPackage(ByVal index As Integer) As GNetPlusPackage
+        Return m_oReceiver.getReplyData(index)
     End Function
     'Return the Reply Count, Start from 0, 
     Public Function GetReplyValuesCount() As Integer

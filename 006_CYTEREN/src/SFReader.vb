@@ -1,8 +1,7 @@
-Imports CYTEREN.Protocol
 Imports CYTEREN.IO
 
 Public Class SFReader
-    Inherits CYTEREN.Protocol.GNetPlus
+    Inherits CYTEREN.NCF.GNetPlus
     Private bLastFNO As Integer
     Private bLastUserData() As Byte
     Private m_bLogin As Boolean
@@ -76,6 +75,17 @@ Public Class SFReader
 
     Private m_lMax_Template_Card As Long
     Private m_lMax_Template_Reader As Long
+
+    ''' <summary>
+    ''' Defaults that hold until m_bGetSF500Info reads the reader's own values.
+    ''' </summary>
+    Public Sub New()
+        GNetTimeout = 5000
+        m_lBIOTimeout = DEFAULT_MAX_ENROLL_TIMEOUT
+        m_lMax_Template_Size = DEFAULT_MAX_FINGERPRINT_SIZE
+        m_lMax_Template_Card = 2
+        m_lMax_Template_Reader = 10
+    End Sub
 
 
     Public ReadOnly Property BIOTimeout() As Integer
@@ -180,7 +190,7 @@ Public Class SFReader
         PollingEx = oPR
     End Function
 
-    Public Function Polling(ByRef oPollingReply As PollingReply, Optional ByVal iAddr As Integer = 0) As Boolean
+    Public Overloads Function Polling(ByRef oPollingReply As PollingReply, Optional ByVal iAddr As Integer = 0) As Boolean
         Dim btmp() As Byte = Nothing
         Dim bRet As Boolean = Polling(btmp, iAddr)
         If bRet Then
@@ -189,7 +199,7 @@ Public Class SFReader
         Polling = bRet
     End Function
 
-    Public Function Polling(ByRef bState As Byte, ByRef bProtocolSize As Byte, ByRef bBufferCount As Byte, Optional ByVal iAddr As Integer = 0) As Boolean
+    Public Overloads Function Polling(ByRef bState As Byte, ByRef bProtocolSize As Byte, ByRef bBufferCount As Byte, Optional ByVal iAddr As Integer = 0) As Boolean
         Dim i() As Byte = Nothing
         Dim bRet As Boolean = Polling(i, iAddr)
         If bRet Then
@@ -327,21 +337,21 @@ Public Class SFReader
 
         If oTmp Then
             Dim iTimeout As Long
-            iTimeout = GNetPlusTimeout
+            iTimeout = GNetTimeout
             ' Biometric commands wait for a finger, so the serial timeout is raised to the
             ' reader's biometric timeout. The caller's timeout is put back straight after the
             ' query.
-            GNetPlusTimeout = m_lBIOTimeout
+            GNetTimeout = m_lBIOTimeout
 
             ' Parameter 0 stores the new template on the reader, and the reply carries its
             ' FID. Parameter 1 leaves the template in the buffer register, where it is read
             ' back below.
-            oTmp = Query(&HA0, IIf(bStoreTemp, 0, 1))
-            GNetPlusTimeout = iTimeout
+            oTmp = Query(&HA0, CByte(IIf(bStoreTemp, 0, 1)))
+            GNetTimeout = iTimeout
         End If
         If oTmp Then
             If bStoreTemp Then
-                m_oReply.GetReplyValue(iFID)
+                GetReplyValue(iFID)
             Else
                 oTmp = GetRegister(FP_START_REGISTER_ADDRESS, iTmp)
                 If oTmp Then
@@ -371,11 +381,11 @@ Public Class SFReader
         m_bCancel = False
         AutoMode(False)
         Dim iTimeout As Long
-        iTimeout = GNetPlusTimeout
-        GNetPlusTimeout = m_lBIOTimeout
+        iTimeout = GNetTimeout
+        GNetTimeout = m_lBIOTimeout
         VerifyFinger = Query(&HA1,
                              BitConverter.GetBytes(iFID), 2)
-        GNetPlusTimeout = iTimeout
+        GNetTimeout = iTimeout
         m_iBusy -= 1
     End Function
 
@@ -394,12 +404,12 @@ Public Class SFReader
             bRet = SetRegister(FP_START_REGISTER_ADDRESS, bFingerBuffer, iLen)
             If bRet Then
                 Dim iTimeout As Long
-                iTimeout = GNetPlusTimeout
-                GNetPlusTimeout = m_lBIOTimeout
+                iTimeout = GNetTimeout
+                GNetTimeout = m_lBIOTimeout
 
                 bRet = Query(&HA1,
                              BitConverter.GetBytes(CUShort(&HFFFF)), 2)
-                GNetPlusTimeout = iTimeout
+                GNetTimeout = iTimeout
             End If
 
         End If
@@ -417,13 +427,13 @@ Public Class SFReader
         Dim iResult As Integer = -1
         AutoMode(False)
         Dim iTimeout As Long
-        iTimeout = GNetPlusTimeout
-        GNetPlusTimeout = m_lBIOTimeout
+        iTimeout = GNetTimeout
+        GNetTimeout = m_lBIOTimeout
         bResult = Query(&HA2,
-                        IIf(bByBIRBuffer, 1, 0))
-        GNetPlusTimeout = iTimeout
+                        CByte(IIf(bByBIRBuffer, 1, 0)))
+        GNetTimeout = iTimeout
         If bResult Then
-            m_oReply.GetReplyValue(iResult)
+            GetReplyValue(iResult)
         End If
         m_iBusy -= 1
         Identify = iResult
@@ -556,7 +566,7 @@ Public Class SFReader
 
             End If
             If bRet Then
-                m_oReply.GetReplyValue(iTmp)
+                GetReplyValue(iTmp)
             End If
         End If
         m_iBusy -= 1
@@ -599,7 +609,7 @@ Public Class SFReader
         Dim bRet As Boolean
         m_iBusy += 1
         Dim iTimeout As Long
-        iTimeout = GNetPlusTimeout
+        iTimeout = GNetTimeout
         iLen = bUserData.Length
         ' SF600 user data must be 1 to 12 bytes, the size of the record's data field.
         If iLen > 0 And iLen <= 12 Then
@@ -614,14 +624,14 @@ Public Class SFReader
             End With
             If bRet Then
                 Dim iTmp() As Byte
-                ReDim iTmp(m_oReply.GetReplyValueSize() - 1)
-                If m_oReply.GetReplyValue(iTmp) Then
+                ReDim iTmp(GetReplyValueSize() - 1)
+                If GetReplyValue(iTmp) Then
                     ' Reply bytes are read as one big-endian hex number. For example, {&H00,
                     ' &H2A} gives "002A", which is 42.
                     iUserIndex = Val("&H" & Replace(BitConverter.ToString(iTmp), "-", ""))
                 End If
             End If
-            GNetPlusTimeout = iTimeout
+            GNetTimeout = iTimeout
         End If
         m_iBusy -= 1
         SetUserDataEx = bRet
@@ -654,7 +664,7 @@ Public Class SFReader
             Array.Reverse(bTmp)
             bRet = Query(SmaFingerQuery.SF_COMMAND_GET_SET_USER, bTmp, 2)
             If bRet Then
-                bRet = m_oReply.GetReplyValue(bUserData)
+                bRet = GetReplyValue(bUserData)
             End If
 
             If bRet Then
@@ -682,7 +692,7 @@ Public Class SFReader
                     bRet = Query(SmaFingerQuery.SF_COMMAND_GET_USER_INDEX, .Datas)
                     If bRet Then
                         Dim oTmp As Byte() = Nothing
-                        m_oReply.GetReplyValue(oTmp)
+                        GetReplyValue(oTmp)
                         If oTmp.Length = 4 Then
                             ' A 4-byte reply holds the user index in bytes 0-1 and the
                             ' fingerprint count in bytes 2-3, both high byte first. For
@@ -723,7 +733,7 @@ Public Class SFReader
                 bRet = Query(SmaFingerQuery.SF_COMMAND_GET_USER_COUNT)
                 If bRet Then
                     Dim oTmp() As Byte = Nothing
-                    m_oReply.GetReplyValue(oTmp)
+                    GetReplyValue(oTmp)
                     iTmp = Val("&H" & BitConverter.ToString(oTmp))
                     Exit For
                 Else
@@ -753,7 +763,7 @@ Public Class SFReader
         Dim bTmp() As Byte = Nothing
         Dim lLen, lLenUserName As Long
         Dim iTimeout As Long
-        iTimeout = GNetPlusTimeout
+        iTimeout = GNetTimeout
         szUserName = ""
 
         If Not m_bCancel Then
@@ -774,8 +784,8 @@ Public Class SFReader
             End If
 
             If bRet Then
-                ReDim bResult(m_oReply.GetReplyValueSize() - 1)
-                bRet = m_oReply.GetReplyValue(bResult)
+                ReDim bResult(GetReplyValueSize() - 1)
+                bRet = GetReplyValue(bResult)
                 ' A first byte of 255 means no further record.
                 If bResult(0) = 255 Then
                     bRet = False
@@ -783,7 +793,7 @@ Public Class SFReader
             End If
 
 
-            GNetPlusTimeout = iTimeout
+            GNetTimeout = iTimeout
 
             If bRet Then
                 With oTmp
@@ -814,9 +824,9 @@ Public Class SFReader
         Dim lLen As Long
         Dim oTmp As New SF500_USERDATA
         Dim oTmpEx As New SF600_NET_USERDATA
-        lOldTimeout = GNetPlusTimeout
+        lOldTimeout = GNetTimeout
         AutoMode(False)
-        GNetPlusTimeout = lOldTimeout
+        GNetTimeout = lOldTimeout
         lLen = bUserData.Length
         ' The newer store path sends the 32-byte SF600 record. Older readers get the SF500
         ' record with iFNO passed as given.
@@ -834,16 +844,16 @@ Public Class SFReader
         End If
 
         For i = 1 To 3
-            lOldTimeout = GNetPlusTimeout
+            lOldTimeout = GNetTimeout
             'Set to slow;
-            GNetPlusTimeout = m_lBIOTimeout * 2
+            GNetTimeout = m_lBIOTimeout * 2
             If m_bNewStoreFinger Then
                 bRet = Query(SmaFingerQuery.SF_COMMAND_DELETE_USER_FP, oTmpEx.Datas)
             Else
                 bRet = Query(SmaFingerQuery.SF_COMMAND_DELETE_USER_FP, oTmp.Datas)
             End If
 
-            GNetPlusTimeout = lOldTimeout
+            GNetTimeout = lOldTimeout
             If bRet Then
                 Exit For
             Else
@@ -866,16 +876,16 @@ Public Class SFReader
         Dim bRet As Boolean
         AutoMode(False)
         For i = 1 To 3
-            lOldTimeout = GNetPlusTimeout
+            lOldTimeout = GNetTimeout
             'Set to slow;
-            GNetPlusTimeout = m_lBIOTimeout * 2
+            GNetTimeout = m_lBIOTimeout * 2
             Dim bTmp(1) As Byte
             ' The FID goes as its low two bytes, high byte first.
             Array.Copy(BitConverter.GetBytes(iFID), 0, bTmp, 0, 2)
             Array.Reverse(bTmp)
 
             bRet = Query(SmaFingerQuery.SF_COMMAND_DELETE_USER_FP, bTmp)
-            GNetPlusTimeout = lOldTimeout
+            GNetTimeout = lOldTimeout
             If bRet Then
                 Exit For
             Else
@@ -927,7 +937,7 @@ Public Class SFReader
                     ' Kept so FindNextFID can continue the same search with GET_NEXT_USER.
                     bLastFNO = bFingerNO
                     bLastUserData = bUserData
-                    m_oReply.GetReplyValue(FindFID)
+                    GetReplyValue(FindFID)
                 End If
             End If
         End If
@@ -954,7 +964,7 @@ Public Class SFReader
                 bRet = Query(SmaFingerQuery.SF_COMMAND_FIND_FID, x.Datas)
                 If bRet Then
                     bRet = False
-                    m_oReply.GetReplyValue(bTmp)
+                    GetReplyValue(bTmp)
                     ' The first reply byte is the finger number stored 1-based, so 1 is
                     ' subtracted. The next two bytes are the FID, high byte first. For
                     ' example, {&H02, &H00, &H10} gives finger 1 and FID 16.
@@ -968,7 +978,7 @@ Public Class SFReader
                         ' user. The loop stops at the first record with the wanted finger, or
                         ' when a query fails.
                         Do While (Query(SmaFingerQuery.SF_COMMAND_FIND_FID))
-                            m_oReply.GetReplyValue(bTmp)
+                            GetReplyValue(bTmp)
                             bFNO = CInt(Val("&H" & Replace(BitConverter.ToString(bTmp, 0, 1), "-", ""))) - 1
 
                             If bFingerNO = bFNO Then
@@ -989,7 +999,7 @@ Public Class SFReader
             End If
 
             If bRet Then
-                m_oReply.GetReplyValue(bTmp)
+                GetReplyValue(bTmp)
 
                 ' When not searching by finger, the found finger number is handed back through
                 ' the ByRef argument.
@@ -1057,7 +1067,7 @@ Public Class SFReader
                 If bRet Then
                     ' The count goes straight into the return value. -1 remains when the port
                     ' is closed or all 3 tries fail.
-                    m_oReply.GetReplyValue(GetFingerCount)
+                    GetReplyValue(GetFingerCount)
                     Exit For
                 End If
             Next
@@ -1075,7 +1085,7 @@ Public Class SFReader
             For i = 1 To 3
                 bRet = Query(&HAF)
                 If bRet Then
-                    bRet = m_oReply.GetReplyValue(x.Datas)
+                    bRet = GetReplyValue(x.Datas)
                     If bRet Then
                         ' Reported timeouts under 3000 are replaced by 50000. A 1000 ms margin
                         ' is then added. For example, 20000 becomes 21000, and 0 becomes
@@ -1111,7 +1121,7 @@ Public Class SFReader
             Dim j As Long
             For i = 1 To 3
                 bRet = Query(&H3F,
-                             IIf(bEnable, 1, 0))
+                             CByte(IIf(bEnable, 1, 0)))
                 If bRet Then
                     m_bAutoMode = bEnable
                     Exit For
@@ -1134,12 +1144,12 @@ Public Class SFReader
 
     Public Sub SF500Cancel()
         m_bCancel = True
-        Me.Cancel()
+        Me.GNetCancel()
     End Sub
 
     Public Function IsBusy() As Boolean
         ' Busy covers both this class's operations and the base protocol's own state.
-        Return (m_iBusy <> 0) Or Busy
+        Return (m_iBusy <> 0) Or GNetBusy
     End Function
 
     Private Function checkPort(ByVal szPort As String, ByRef iType As MachineTypeConstants, ByRef iModal As ReaderModal) As Boolean
@@ -1364,10 +1374,10 @@ Public Class SFReader
         ' Each port is tried at 115200 baud, then at 38400.
         szSpeedList = Split("115200;38400", ";")
         Dim lOldTO As Long
-        lOldTO = GNetPlusTimeout
+        lOldTO = GNetTimeout
         ' A short 1000 ms timeout keeps probing quick. The caller's timeout is restored at
         ' 1247.
-        GNetPlusTimeout = 1000
+        GNetTimeout = 1000
         For i = 0 To UBound(szTmpPortList)
             For j = 0 To UBound(szSpeedList)
                 Settings = szSpeedList(j)
@@ -1390,7 +1400,7 @@ Public Class SFReader
                 Exit For
             End If
         Next
-        GNetPlusTimeout = lOldTO
+        GNetTimeout = lOldTO
         If bRet Then
             ' checkPort has already replaced Any with the real type, so a scan for Any still
             ' remembers its port.
@@ -1409,18 +1419,16 @@ Public Class SFReader
     End Function
 
     Public Function GetReplyValuesCount() As Integer
-        Return m_oLastCommand.ReplyValueCount
+        Return MyBase.GetReplyValuesCount()
     End Function
 
     ''' <summary>
     ''' Returns -1 when that reply carries no buffer package.
     ''' </summary>
     Public Function GetReplyAddress(ByVal index As Integer) As Integer
-        Dim m_creply As CYTEREN.Protocol.GNetPlusReply
-        Dim m_cPkg As CYTEREN.Protocol.GNetPlusPackage
+        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_creply = CType(m_oLastCommand.ReplyValue(index), CYTEREN.Protocol.GNetPlusReply)
-        m_cPkg = CType(m_creply.BufferPackage(), CYTEREN.Protocol.GNetPlusPackage)
+        m_cPkg = GetReplyPackage(index)
 
         If Not (m_cPkg Is Nothing) Then
             Return m_cPkg.Address()
@@ -1430,11 +1438,9 @@ Public Class SFReader
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As Byte) As Boolean
-        Dim m_creply As CYTEREN.Protocol.GNetPlusReply
-        Dim m_cPkg As CYTEREN.Protocol.GNetPlusPackage
+        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_creply = CType(m_oLastCommand.ReplyValue(index), CYTEREN.Protocol.GNetPlusReply)
-        m_cPkg = CType(m_creply.BufferPackage(), CYTEREN.Protocol.GNetPlusPackage)
+        m_cPkg = GetReplyPackage(index)
 
         If Not (m_cPkg Is Nothing) Then
             Return m_cPkg.getData(Value)
@@ -1444,11 +1450,9 @@ Public Class SFReader
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
-        Dim m_creply As CYTEREN.Protocol.GNetPlusReply
-        Dim m_cPkg As CYTEREN.Protocol.GNetPlusPackage
+        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_creply = CType(m_oLastCommand.ReplyValue(index), CYTEREN.Protocol.GNetPlusReply)
-        m_cPkg = CType(m_creply.BufferPackage(), CYTEREN.Protocol.GNetPlusPackage)
+        m_cPkg = GetReplyPackage(index)
 
         If Not (m_cPkg Is Nothing) Then
             Return m_cPkg.getData(Value)
@@ -1459,11 +1463,9 @@ Public Class SFReader
 
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As Short) As Boolean
-        Dim m_creply As CYTEREN.Protocol.GNetPlusReply
-        Dim m_cPkg As CYTEREN.Protocol.GNetPlusPackage
+        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_creply = CType(m_oLastCommand.ReplyValue(index), CYTEREN.Protocol.GNetPlusReply)
-        m_cPkg = CType(m_creply.BufferPackage(), CYTEREN.Protocol.GNetPlusPackage)
+        m_cPkg = GetReplyPackage(index)
         If Not (m_cPkg Is Nothing) Then
             Return m_cPkg.getData(Value, True)
         Else
@@ -1472,11 +1474,9 @@ Public Class SFReader
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As Integer) As Boolean
-        Dim m_creply As CYTEREN.Protocol.GNetPlusReply
-        Dim m_cPkg As CYTEREN.Protocol.GNetPlusPackage
+        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_creply = CType(m_oLastCommand.ReplyValue(index), CYTEREN.Protocol.GNetPlusReply)
-        m_cPkg = CType(m_creply.BufferPackage(), CYTEREN.Protocol.GNetPlusPackage)
+        m_cPkg = GetReplyPackage(index)
 
         If Not (m_cPkg Is Nothing) Then
             Return m_cPkg.getData(Value, True)
@@ -1486,12 +1486,10 @@ Public Class SFReader
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As String) As Boolean
-        Dim m_creply As CYTEREN.Protocol.GNetPlusReply
-        Dim m_cPkg As CYTEREN.Protocol.GNetPlusPackage
+        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
 
 
-        m_creply = CType(m_oLastCommand.ReplyValue(index), CYTEREN.Protocol.GNetPlusReply)
-        m_cPkg = CType(m_creply.BufferPackage(), CYTEREN.Protocol.GNetPlusPackage)
+        m_cPkg = GetReplyPackage(index)
 
         If Not (m_cPkg Is Nothing) Then
             Return m_cPkg.getData(Value)
@@ -1501,7 +1499,7 @@ Public Class SFReader
     End Function
 
     Private Sub SFReader_OnComm(ByRef oSender As CYTEREN.IO.ISerialPort,
-                                ByVal iCommEvent As CYTEREN.IO.ISerialPort.CommEventConstants)
+                                ByVal iCommEvent As CYTEREN.IO.ISerialPort.CommEventConstants) Handles MyBase.OnComm
 
     End Sub
 
@@ -1582,11 +1580,16 @@ Public Class SFReader
     Private Const PT_GUIMSG_PROCESSING_IMAGE As Integer = 32
     Private Const PT_GUIMSG_SWIPE_IN_PROGRESS As Integer = 33
 
-    Private Sub SFReader_OnEvent(ByRef oSender As CYTEREN.Protocol.CommandsBase,
-                                 ByRef oEvent As CYTEREN.Protocol.IEvent)
+    ''' <summary>
+    ''' The reader's guidance codes arrive as transfer packets: their bytes are the code, high
+    ''' byte first.
+    ''' </summary>
+    Private Sub SFReader_OnEvent(ByVal szEvent As String) Handles MyBase.OnGNetEvent
         Dim e As Integer
         Dim szMsg As String
-        oEvent.GetEventValue(e)
+        For Each b As Byte In m_oEncode.GetBytes(szEvent)
+            e = e * 256 + b
+        Next
         ' Counted as busy while OnMessage handlers run.
         m_iBusy += 1
         Select Case e
@@ -1669,7 +1672,7 @@ Public Class SFReader
     End Sub
     Private Sub SFReader_OnMonitor(ByRef oSender As CYTEREN.IO.ISerialPort,
                                    ByVal iEvent As CYTEREN.IO.ISerialPort.CommMonitorEventConstants,
-                                   ByRef bBuffer() As Byte)
+                                   ByRef bBuffer() As Byte) Handles MyBase.OnMonitor
         If iEvent = CYTEREN.IO.ISerialPort.CommMonitorEventConstants.CN_EV_TXEMPTY Then
             Query(4)
         End If
