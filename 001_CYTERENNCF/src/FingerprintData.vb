@@ -169,7 +169,7 @@ Public Class FingerprintData
 
             If res Then
                 FingerNO = bValue(FP_INDEX.FingerNO)
-                FingerSize = CInt(bValue(FP_INDEX.FingerSize))
+                FingerSize = BitConverter.ToUInt16(bValue, FP_INDEX.FingerSize)
                 If FingerSize > 0 Then
                     Dim bData(FingerSize - 1) As Byte
                     ' bValue must hold at least 5 plus FingerSize bytes.

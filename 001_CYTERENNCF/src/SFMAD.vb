@@ -7,7 +7,7 @@ Imports VB = Microsoft.VisualBasic
 ''' Extends MAD with fixed application and fingerprint directory entries. Each card operation
 ''' registers its keys with mfAddTryKey before the call and runs mfRemoveAllTryKey afterwards.
 ''' </summary>
-Public Class SFMAD
+Partial Public Class SFMAD
     Inherits MAD
     ' Class Mifare Application Directory For Standard Converge
 

@@ -436,7 +436,7 @@ Public Class MAD
                     For skip = 0 To (trailerBlk - 2)
                         'First check if this block needs to be modifed
                         'If not exceed the offset
-                        If offset < trailerBlk Then
+                        If offset < sectorSize Then
                             'If failed avoid restore the data
                             If Not Me.m_oReader.mfReadEx(CType(currentSector, Byte), CType(skip, Byte), dataResult, -1, 0) Then
                                 'clear
@@ -486,7 +486,7 @@ Public Class MAD
                                 offset = 0
                             End If
                         Else
-                            offset = offset - trailerBlk
+                            offset = offset - sectorSize
                         End If
                         RaiseEvent OnMessages(MessageType.MsgProgress, "SetData", CType((SectorCount / size) * 100, Integer))
                     Next

@@ -11,11 +11,13 @@ Public Class DeviceStandIn
     Private ReadOnly m_oProcess As Process
     Public ReadOnly PortName As String
 
-    Public Sub New(ByVal szProgram As String, ByVal szArguments As String)
-        Dim oProbe As New TcpListener(IPAddress.Loopback, 0)
-        oProbe.Start()
-        Dim iPort = CType(oProbe.LocalEndpoint, IPEndPoint).Port
-        oProbe.Stop()
+    Public Sub New(ByVal szProgram As String, ByVal szArguments As String, Optional ByVal iPort As Integer = 0)
+        If iPort = 0 Then
+            Dim oProbe As New TcpListener(IPAddress.Loopback, 0)
+            oProbe.Start()
+            iPort = CType(oProbe.LocalEndpoint, IPEndPoint).Port
+            oProbe.Stop()
+        End If
         Dim szExe = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, szProgram & ".exe")
         Dim oStart As New ProcessStartInfo("mono", """" & szExe & """ --port " & iPort & " " & szArguments) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}

@@ -60,7 +60,7 @@ Public Class TcpPortTests
     <Fact>
     Public Sub Enumeration_ListsTheConfiguredTcpPortsAfterTheComPorts()
         Dim szPorts = New GNetPlus().EnumCommPortEx()
-        Assert.Equal({"TCP:127.0.0.1:4001", "TCP:127.0.0.1:4002"}, szPorts.Skip(szPorts.Length - 2))
+        Assert.Equal({"TCP:127.0.0.1:47011", "TCP:127.0.0.1:47012"}, szPorts.Skip(szPorts.Length - 2))
         Assert.All(szPorts.Take(szPorts.Length - 2), Sub(p) Assert.StartsWith("COM", p))
     End Sub
 End Class
