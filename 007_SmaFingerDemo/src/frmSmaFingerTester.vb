@@ -44,14 +44,14 @@ Public Class frmSmaFingerTester
         Dim bResult As Boolean
         Dim iResult As Integer
 
-        iResult = m_oSFReader.NumberOfPorts
+        iResult = m_oSFReader.NumOfPorts
 
         m_oSFReader.IsMonitorIO = True
         ' The fourth argument is the "only connect selected" box. Type and model are read back
         ' after the call.
         bResult = m_oSFReader.AutoScan(iMachineType, iReaderModal, m_szSetPort, chkOnlyTestSet.Checked)
         If bResult Then
-            txtResult.SelectedText = IIf(iReaderModal = CYTEREN.SFReader.ReaderModal.SF500Series, "SF500 series", "SF600 series") & " " & IIf(iMachineType = CYTEREN.SFReader.MachineTypeConstants.Programmer, "Programmer", "Reader")
+            txtResult.SelectedText = IIf(iReaderModal = CYTEREN.SFReader.ReaderModal.SF500, "SF500 series", "SF600 series") & " " & IIf(iMachineType = CYTEREN.SFReader.MachineTypeConstants.Programer, "Programmer", "Reader")
             txtResult.SelectedText = vbCrLf & "Delete All Fingerprints..."
             Cursor.Current = Cursors.WaitCursor
             m_szAutoStep = "Delete All"
@@ -142,9 +142,9 @@ Public Class frmSmaFingerTester
         Dim bResult As Boolean = False
 
         If m_oFPEnrollResult.Result Then
-            m_lFingerBufferCount = CLng(m_oFPEnrollResult.Item("FingerBufferCount"))
-            m_bFingerBuffers = CType(m_oFPEnrollResult.Item("FingerBuffers"), Byte())
-            m_iIssueMachine = CInt(m_oFPEnrollResult.Item("IssueMachine"))
+            m_lFingerBufferCount = CLng(m_oFPEnrollResult.Value("FingerBufferCount"))
+            m_bFingerBuffers = CType(m_oFPEnrollResult.Value("FingerBuffers"), Byte())
+            m_iIssueMachine = CInt(m_oFPEnrollResult.Value("IssueMachine"))
             bResult = True
         End If
         showResult("Enroll Finger : " & IIf(bResult, "OK", "NG"))
@@ -170,7 +170,7 @@ Public Class frmSmaFingerTester
         Dim bResult As Boolean = False
         Dim bVerify As Boolean
         If m_oFPVerifyResult.Result Then
-            bVerify = CType(m_oFPVerifyResult.Item("VerifyResult"), Boolean)
+            bVerify = CType(m_oFPVerifyResult.Value("VerifyResult"), Boolean)
             If bVerify Then
                 bResult = True
             End If
@@ -218,9 +218,9 @@ Public Class frmSmaFingerTester
         Dim bResult As Boolean = False
         Dim iFingerID As Integer
         If m_oFPIdentifyResult.Result Then
-            bIdentify = CType(m_oFPIdentifyResult.Item("IdentifyResult"), Boolean)
+            bIdentify = CType(m_oFPIdentifyResult.Value("IdentifyResult"), Boolean)
             If bIdentify Then
-                iFingerID = CInt(m_oFPIdentifyResult.Item("FingerID"))
+                iFingerID = CInt(m_oFPIdentifyResult.Value("FingerID"))
                 bResult = True
             End If
         End If
@@ -251,7 +251,7 @@ Public Class frmSmaFingerTester
         Dim iUserAllocNo As Integer
 
         ' A programmer counts as success without any check.
-        If m_oSFReader.MachineType = CYTEREN.SFReader.MachineTypeConstants.Programmer Then
+        If m_oSFReader.MachineType = CYTEREN.SFReader.MachineTypeConstants.Programer Then
             showResult("Check User Data : Programer don't check UserData")
             bResult = True
         Else
@@ -424,31 +424,31 @@ Reader_Not_Found:
                     MsgBox("Format OK")
                     ' Each assignment is reported on its own, and a failing one does not stop the
                     ' rest. All of them run only after the format succeeded.
-                    If .AssignAID(SFMAD.AssignCode.ApplicationCode, "", "FFFFFFFFFFFF", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.APP_AID, "", "FFFFFFFFFFFF", 1) Then
                         MsgBox("Assign APP AID OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.DataCode, "1000", "FFFFFFFFFFF2", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.CT_AID, "1000", "FFFFFFFFFFF2", 1) Then
                         MsgBox("Assign 1000 OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.DataCode, "1001", "FFFFFFFFFFF3", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.CT_AID, "1001", "FFFFFFFFFFF3", 1) Then
                         MsgBox("Assign 1001 OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.DataCode, "1002", "FFFFFFFFFFF4", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.CT_AID, "1002", "FFFFFFFFFFF4", 1) Then
                         MsgBox("Assign 1002 OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.DataCode, "1003", "FFFFFFFFFFF5", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.CT_AID, "1003", "FFFFFFFFFFF5", 1) Then
                         MsgBox("Assign 1003 OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.DataCode, "1004", "FFFFFFFFFFF6", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.CT_AID, "1004", "FFFFFFFFFFF6", 1) Then
                         MsgBox("Assign 1004 OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.DataCode, "1005", "FFFFFFFFFFF7", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.CT_AID, "1005", "FFFFFFFFFFF7", 1) Then
                         MsgBox("Assign 1005 OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.DataCode, "1006", "FFFFFFFFFFF8", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.CT_AID, "1006", "FFFFFFFFFFF8", 1) Then
                         MsgBox("Assign 1006 OK")
                     End If
-                    If .AssignAID(SFMAD.AssignCode.FingerPrint, "", "FFFFFFFFFFFF", 1) Then
+                    If .AssignAID(SFMAD.AssignCode.FP_AID, "", "FFFFFFFFFFFF", 1) Then
                         MsgBox("Assign Fingerprint AID OK")
                     End If
                 End If
@@ -480,7 +480,7 @@ Reader_Not_Found:
     End Sub
 
     Private Sub m_oMFReader_OnMessages(ByVal iMsgType As NCF.MAD.MessageType, ByVal szMessage As String, ByVal iMessage As Integer) Handles m_oMFReader.OnMessages
-        If iMsgType = MAD.MessageType.PROC_EVENT Then
+        If iMsgType = MAD.MessageType.MsgProgress Then
             Select Case szMessage
                 Case "Format"
                     ' progBar keeps its default 0 to 100 range. A value outside it throws
@@ -536,9 +536,9 @@ Reader_Not_Found:
 
         With m_oFPEnrollResult2
             If .Result Then
-                lBufferCount = CLng(.Item("FingerBufferCount"))
-                bBuffer = CType(.Item("FingerBuffers"), Byte())
-                iIssueMachine = CInt(.Item("IssueMachine"))
+                lBufferCount = CLng(.Value("FingerBufferCount"))
+                bBuffer = CType(.Value("FingerBuffers"), Byte())
+                iIssueMachine = CInt(.Value("IssueMachine"))
                 bResult = True
             End If
         End With
@@ -554,8 +554,8 @@ Reader_Not_Found:
             oFPData = New NCF.FingerprintData()
             With oFPData
                 .Type = CByte(iIssueMachine)
-                .Action = NCF.FingerprintData.FPAction.daStore
-                .FingerNO = NCF.FingerprintData.FPNoNum.Finger1
+                .Action = NCF.FingerprintData.FPAction.FPAct_ADD_FINGER
+                .FingerNO = NCF.FingerprintData.FPNoNum.LEFT_THUMBER
                 .FingerSize = lBufferCount
                 .FingerDatas = bBuffer
 
@@ -596,7 +596,7 @@ Reader_Not_Found:
             iReaderModal = -1
             If m_oSFReader.AutoScan(iMachineType, iReaderModal, szPort, True) Then
                 showResult("SmaFinger Connect OK")
-                showResult("Reader Type :" & IIf(iMachineType = CYTEREN.SFReader.MachineTypeConstants.Programmer, "Programmer", "Reader"))
+                showResult("Reader Type :" & IIf(iMachineType = CYTEREN.SFReader.MachineTypeConstants.Programer, "Programmer", "Reader"))
                 showResult("Reader Modal :" & m_oSFReader.MachineModalStr(-2))
                 m_szSetPort = szPort
 
@@ -630,7 +630,7 @@ Reader_Not_Found:
             End If
 
             ' bytAppData is reused as the output buffer here.
-            If .MFReader.mfReadEx(2, MifareCard.KeyTypeConstants.KEY_TYPE_A, "A0A1A2A3A4A5", 0, bytAppData, -1, 0) Then
+            If .MFReader.mfReadEx(2, MifareCard.KeyTypeConstants.KEY_A, "A0A1A2A3A4A5", 0, bytAppData, -1, 0) Then
                 MsgBox("Read Block OK")
             Else
                 MsgBox("Read Block NG")
@@ -657,7 +657,7 @@ Reader_Not_Found:
                 .MFReader.mfAddTryKey("FFFFFFFFFFF0")
                 .MFReader.mfAddTryKey("FFFFFFFFFFF1")
                 If .madFormat(0, True, -1, "0001") Then
-                    .AssignAID(SFMAD.AssignCode.ApplicationCode, "", "FFFFFFFFFFFF", 1)
+                    .AssignAID(SFMAD.AssignCode.APP_AID, "", "FFFFFFFFFFFF", 1)
                 End If
             End If
 
@@ -673,7 +673,7 @@ Reader_Not_Found:
                 MsgBox("Write APP NG")
             End If
 
-            If .MFReader.mfWriteEx(2, MifareCard.KeyTypeConstants.KEY_TYPE_B, "FFFFFFFFFFF0", 0, bData, -1, 0) Then
+            If .MFReader.mfWriteEx(2, MifareCard.KeyTypeConstants.KEY_B, "FFFFFFFFFFF0", 0, bData, -1, 0) Then
                 MsgBox("Write Block OK")
             Else
                 MsgBox("Write Block NG")
@@ -835,7 +835,7 @@ Reader_Not_Found:
                 If chkPollingLog.Checked Then
                     showResult("Polling...")
                 End If
-                .GNetPlusTimeout = 5000
+                .GNetTimeout = 5000
                 ' Polling goes to address 0. getReaderData leaves ActiveAddress at the last
                 ' reader's RID, so it is set back here on every poll.
                 .ActiveAddress = 0
@@ -1050,7 +1050,7 @@ MySub_End:
             bCMDs(bCMDs.Length - 1) = Val("&H" & szCmds)
         Next
         With m_oSFReader
-            QueryEx = .Query(bCMd, bCMDs, -1, 0, -1, -1)
+            QueryEx = .Query(bCMd, bCMDs, -1, 0)
         End With
 
     End Function

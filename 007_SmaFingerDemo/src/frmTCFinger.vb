@@ -151,9 +151,9 @@ L1:
 	Private Sub chLightPos(ByRef iReaderType As SFReader.ReaderModal)
 		Dim i As Short
 		Select Case iReaderType
-			Case CYTEREN.SFReader.ReaderModal.ReaderModal_SF500
+			Case CYTEREN.SFReader.ReaderModal.SF500
 				'No LED light
-			Case CYTEREN.SFReader.ReaderModal.ReaderModal_SF600
+			Case CYTEREN.SFReader.ReaderModal.SF600
 				For i = 0 To 3
 					ImageLight.Item(i * 3).Left = ImageLight.Item(1 + i * 3).Left
 					ImageLight.Item(1 + i * 3).Visible = False
@@ -232,7 +232,7 @@ L1:
 					ImageLight.Item(5 + m_lPutFingerTime).Visible = True
 					ImageLight.Item(5 + m_lPutFingerTime).BringToFront()
 				Else
-					If m_oSF500x.MachineModal = CYTEREN.SFReader.ReaderModal.ReaderModal_SF500 Then bHide = True
+					If m_oSF500x.MachineModal = CYTEREN.SFReader.ReaderModal.SF500 Then bHide = True
 				End If
 				
 				Call SoundC(7, 300)
