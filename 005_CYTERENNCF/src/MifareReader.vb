@@ -76,8 +76,12 @@ Public Class MifareReader
     Public Function mfSelectCardEx() As Integer
         Dim bData() As Byte = Nothing
         If Query(&H41) AndAlso GetReplyValue(bData) AndAlso bData IsNot Nothing AndAlso bData.Length = 6 Then
-            m_oCard.CardClass = CType((CInt(bData(0)) << 8) Or bData(1), MifareCard.CardTypeConstants)
-            m_oCard.CardID = bData.Skip(2).ToArray()
+            ' The same card selected again keeps what is known of it: its keys and blocks.
+            If m_oCard.CardClass = MifareCard.CardTypeConstants.MIFARE_None OrElse m_oCard.getIDStr() <> BitConverter.ToString(bData, 2).Replace("-", "") Then
+                m_oCard.CardClass = CType((CInt(bData(0)) << 8) Or bData(1), MifareCard.CardTypeConstants)
+                m_oCard.CardID = bData.Skip(2).ToArray()
+            End If
+            m_oCard.bIsAuthenticated = False
             m_oCard.bIsSelected = True
             Return m_oCard.CardClass
         End If

@@ -18,7 +18,7 @@ Module SmaFingerReader
     Const ACK As Byte = &H6
     Const NAK As Byte = &H15
     Const TRANSFER As Byte = &H12
-    Const TEMPLATE_SIZE As Integer = 400
+    Const TEMPLATE_SIZE As Integer = 300
     Const BIO_TIMEOUT_MS As Integer = 5000
     Const MAX_RECORDS As Integer = 50
 

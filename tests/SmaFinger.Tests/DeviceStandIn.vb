@@ -10,6 +10,10 @@ Public Class DeviceStandIn
 
     Private ReadOnly m_oProcess As Process
     Public ReadOnly PortName As String
+    ''' <summary>
+    ''' What the stand-in printed, a line an entry.
+    ''' </summary>
+    Public ReadOnly Output As New Concurrent.ConcurrentQueue(Of String)
 
     Public Sub New(ByVal szProgram As String, ByVal szArguments As String, Optional ByVal iPort As Integer = 0)
         If iPort = 0 Then
@@ -22,7 +26,12 @@ Public Class DeviceStandIn
         Dim oStart As New ProcessStartInfo("mono", """" & szExe & """ --port " & iPort & " " & szArguments) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         m_oProcess = Process.Start(oStart)
-        m_oProcess.StandardOutput.ReadLine()
+        AddHandler m_oProcess.OutputDataReceived, Sub(o, e) If e.Data IsNot Nothing Then Output.Enqueue(e.Data)
+        m_oProcess.BeginOutputReadLine()
+        Dim oStarted = Stopwatch.StartNew()
+        Do While Output.IsEmpty AndAlso oStarted.ElapsedMilliseconds < 20000
+            Threading.Thread.Sleep(20)
+        Loop
         PortName = "TCP:127.0.0.1:" & iPort
     End Sub
 

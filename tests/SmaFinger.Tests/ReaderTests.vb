@@ -44,8 +44,8 @@ Public Class ReaderTests
             AddHandler oReader.OnMessage, Sub(iCode, szMessage) szMessages.Add(szMessage)
             oReader.Delete(65535)
             Dim bTemplate = Enroll(oReader)
-            Assert.Equal(404, bTemplate.Length)
-            Assert.Equal(400, BitConverter.ToInt32(bTemplate, 0))
+            Assert.Equal(304, bTemplate.Length)
+            Assert.Equal(300, BitConverter.ToInt32(bTemplate, 0))
             Assert.Contains("Put finger 3rd time", szMessages)
             Assert.True(oReader.VerifyFinger(bTemplate))
 
