@@ -111,7 +111,8 @@ Public Class InterfaceConverter
         iSiteValue = 0
         iSysValue = 0
         lStart = 0
-        lEnd = m_bUserData.Length
+        ' In bits, as lStart is: the site and system fields are read while bits are left.
+        lEnd = m_bUserData.Length * 8
         If lEnd > 0 Then
             iUserValue = GetBits(m_bUserData, lStart, CLng(m_iWGUserBit))
             If lEnd > lStart Then

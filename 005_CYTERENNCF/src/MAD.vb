@@ -576,6 +576,8 @@ Public Class MAD
                                         End If
                                     End If
                                     dataSize = dataSize + String_Buff.Length + 2 'decipher the size of byte array that excludes 1 byte of header.
+                                    ' A record of another type is passed: the next byte is a header.
+                                    Data_Byte = 0
                                 Else
                                     asResult = False 'this line will not be called if the card is compatible with the standard.  
                                     Exit Do
@@ -629,7 +631,7 @@ exitloop:
                 If szData(recordIdx) <> "" Then
                     dataArray = ntAsciiEncoding.GetBytes(szData(recordIdx))
                     ReDim asyResult(dataArray.Length + 1)
-                    asyResult(0) = CType((dataArray.Length And &H3F) Or ((CType(dataType(recordIdx), Byte) << 6) And &HC0), Byte)
+                    asyResult(0) = CType(((dataArray.Length + 1) And &H3F) Or ((CType(dataType(recordIdx), Byte) << 6) And &HC0), Byte)
                     Array.Copy(sourceArray:=dataArray, _
                                sourceIndex:=0, _
                                destinationArray:=asyResult, _

@@ -66,6 +66,8 @@ Public Class MifareReader
     ''' </summary>
     Public Function mfRequestEx(Optional ByVal bMode As Byte = 0) As Integer
         Dim iType As Integer = 0
+        ' A request starts the card over: any login to a sector is gone.
+        m_oCard.bIsAuthenticated = False
         If Query(&H40, bMode) Then GetReplyValue(iType)
         Return iType
     End Function

@@ -115,12 +115,14 @@ Module MifareReaderStandIn
     Private Sub Serve(ByVal oClient As TcpClient)
         Dim oPkg As New GNetPlusPackage
         Dim oStream As NetworkStream = oClient.GetStream()
-        m_oStream = oStream
         Try
             Dim iByte As Integer = oStream.ReadByte()
             Do While iByte >= 0
                 If oPkg.GNetPlusAppend(CByte(iByte)) Then
                     SyncLock m_oLock
+                        ' Answers go back on the connection the command came on; card events go
+                        ' to the last one used.
+                        m_oStream = oStream
                         Handle(oPkg.QueryFunc, oPkg.Datas)
                     End SyncLock
                     oPkg.ClearPackage()

@@ -105,7 +105,6 @@ Module SmaFingerReader
         oInput.Start()
         Do
             Dim oClient = oListener.AcceptTcpClient()
-            ' The newest connection is the one the reader answers on.
             Dim oServe As New Thread(Sub() Serve(oClient)) With {.IsBackground = True}
             oServe.Start()
         Loop
@@ -151,6 +150,8 @@ Module SmaFingerReader
                         oRaw.Clear()
                     End If
                 ElseIf oPkg.GNetPlusAppend(CByte(iByte)) Then
+                    ' Answers go back on the connection the command came on.
+                    m_oStream = oStream
                     Handle(oPkg.Address, oPkg.QueryFunc, oPkg.Datas)
                     oPkg.ClearPackage()
                 ElseIf oPkg.IsFullSize Then
