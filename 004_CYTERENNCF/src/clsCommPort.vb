@@ -195,9 +195,9 @@ Partial Public MustInherit Class clsCommPort
             Dim bRxData() As Byte
             m_oLastError = Nothing
             Try
-                If m_oSerialPort.BytesToRead > 0 Then
-                    ReDim bRxData(m_oSerialPort.BytesToRead - 1)
-                    m_oSerialPort.Read(bRxData, 0, bRxData.Length)
+                If BytesToRead() > 0 Then
+                    ReDim bRxData(BytesToRead() - 1)
+                    ReadBytes(bRxData)
                     tmpReturnData = bRxData
                 End If
 

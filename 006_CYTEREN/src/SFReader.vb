@@ -85,6 +85,7 @@ Public Class SFReader
         m_lMax_Template_Size = DEFAULT_MAX_FINGERPRINT_SIZE
         m_lMax_Template_Card = 2
         m_lMax_Template_Reader = 10
+        AddHandler Me.OnPort, Sub(iAction, iCommPort) SFReader_OnPort(CType(m_oCommPort, CYTEREN.IO.ISerialPort), iAction, CStr(iCommPort))
     End Sub
 
 

@@ -66,17 +66,10 @@ Public Class LibraryTests
         End Using
     End Sub
 
-    Private Shared Function Open(ByVal oDevice As DeviceStandIn) As SFMAD
-        Dim oMAD As New SFMAD
-        oMAD.MFReader.CommPort.PortName = oDevice.PortName
-        oMAD.MFReader.CommPort.PortOpen = True
-        Return oMAD
-    End Function
-
     <Fact>
     Public Sub AsciiData_IsKeptUnderItsApplicationsKeyAndTheAIDRemovable()
         Using oDevice As New DeviceStandIn("MifareReaderStandIn", "")
-            Dim oMAD = Open(oDevice)
+            Dim oMAD = MifareTests.Open(oDevice)
             oMAD.MFReader.mfSelectCardEx()
             Assert.True(oMAD.madFormat())
             Assert.True(oMAD.AssignAID(SFMAD.AssignCode.CT_AID, "1000", "A1A2A3A4A5A6", 1))
@@ -84,9 +77,7 @@ Public Class LibraryTests
             Dim iTypes() As MAD.ASCII_DATA_TYPE = {MAD.ASCII_DATA_TYPE.SURNAME, MAD.ASCII_DATA_TYPE.GIVEN_NAME, MAD.ASCII_DATA_TYPE.SEX, MAD.ASCII_DATA_TYPE.USER_DATA}
             Assert.True(oMAD.madSetACSIIData("1000", szFields, iTypes))
 
-            Dim oOther As New SFMAD
-            oOther.MFReader.CommPort.PortName = oDevice.PortName
-            oOther.MFReader.CommPort.PortOpen = True
+            Dim oOther = MifareTests.Open(oDevice)
             oOther.madInitial(True)
             Dim szRead() As String = Nothing
             Assert.False(oOther.madGetACSIIData("1000", szRead))
@@ -111,12 +102,12 @@ Public Class LibraryTests
     <Fact>
     Public Sub FormatTry_AsksForKeysUntilTheCardsAdminKeyIsKnown()
         Using oDevice As New DeviceStandIn("MifareReaderStandIn", "")
-            Dim oOwner = Open(oDevice)
+            Dim oOwner = MifareTests.Open(oDevice)
             oOwner.MadAdminKey = "FFFFFFFFFFF0"
             Assert.True(oOwner.madFormatTry(New String() {}))
             oOwner.MFReader.CommPort.PortOpen = False
 
-            Dim oMAD = Open(oDevice)
+            Dim oMAD = MifareTests.Open(oDevice)
             Dim szAsked() As String = Nothing
             AddHandler oMAD.OnTryKey, Sub(ByRef szKeys() As String) szAsked = szKeys
             Assert.False(oMAD.madFormatTry({"000000000000"}))

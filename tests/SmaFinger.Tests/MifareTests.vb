@@ -7,7 +7,7 @@ Public Class MifareTests
     Private Const APP_ADMIN_KEY As String = "FFFFFFFFFFF1"
     Private Const APP_USER_KEY As String = "FFFFFFFFFFF2"
 
-    Private Shared Function Open(ByVal oDevice As DeviceStandIn) As SFMAD
+    Friend Shared Function Open(ByVal oDevice As DeviceStandIn) As SFMAD
         Dim oMAD As New SFMAD
         oMAD.MFReader.CommPort.PortName = oDevice.PortName
         oMAD.MFReader.CommPort.PortOpen = True
@@ -99,9 +99,7 @@ Public Class MifareTests
             oApp.UserDataEx = oConvert
             Assert.True(oMAD.writeAPPBlock(oApp))
 
-            Dim oRead As New SFMAD
-            oRead.MFReader.CommPort.PortName = oDevice.PortName
-            oRead.MFReader.CommPort.PortOpen = True
+            Dim oRead = Open(oDevice)
             oRead.AppAdminKey = APP_ADMIN_KEY
             oRead.MFReader.mfSelectCardEx()
             oRead.madInitial(True)
@@ -131,9 +129,7 @@ Public Class MifareTests
             Assert.Equal(GNetPlusProtocol.GNetErrorConstants.IDS_MF_ERR_04, CType(oReader.GNetErrorCode(), GNetPlusProtocol.GNetErrorConstants))
 
             ' With no key named, the try keys find the one that may write.
-            Dim oFresh As New SFMAD
-            oFresh.MFReader.CommPort.PortName = oDevice.PortName
-            oFresh.MFReader.CommPort.PortOpen = True
+            Dim oFresh = Open(oDevice)
             oFresh.MFReader.mfSelectCardEx()
             Assert.False(oFresh.MFReader.mfWriteEx(1, 1, bData, -1, 0))
             oFresh.MFReader.mfAddTryKey("000000000000")
