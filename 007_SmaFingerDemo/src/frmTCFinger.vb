@@ -139,6 +139,9 @@ L1:
 		
 		m_bCancel = False
 		m_unloadTime = ""
+		' Cancel closes the dialog itself once it has raised the result and cancelled the reader.
+		' Under Mono a button's DialogResult would close the dialog before its Click handler runs.
+		cmdCancel.DialogResult = System.Windows.Forms.DialogResult.None
 		' m_oSF500x must already be set, which only ShowFinger, VerifyFinger and Identify do
 		' before ShowDialog.
 		Call chLightPos(m_oSF500x.MachineModal)

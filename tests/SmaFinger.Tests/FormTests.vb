@@ -39,6 +39,34 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub Dialog_CancelStopsAVerifyWaitingForAFinger()
+        Using oDevice = Reader("--finger judy"), oForm As New FormDriver
+            oForm.Control(Of ComboBox)("cboCommport").Text = FINGER_PORT
+            oForm.Click("cmdConnect_Click")
+            oForm.Click("cmdInfo_Click")
+            oForm.Click("cmdEnrollFP_Click")
+            Assert.Contains("Enroll Finger : OK", oForm.Result)
+            oDevice.Say("finger none")
+            ' Cancel is pressed once the dialog has shown the reader's "no finger" guidance.
+            Dim oCancel As New Timer With {.Interval = 100}
+            AddHandler oCancel.Tick, Sub()
+                                         Dim oDialog = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Controls.Find("labMessage", True).Any(Function(c) c.Text = "No finger detected"))
+                                         If oDialog IsNot Nothing Then
+                                             oCancel.Stop()
+                                             CType(oDialog.Controls.Find("cmdCancel", True).Single(), Button).PerformClick()
+                                         End If
+                                     End Sub
+            oCancel.Start()
+            oForm.Click("cmdVerifyFP_Click")
+            Assert.Contains("Verify Finger : NG", oForm.Result)
+            oDevice.Say("finger judy")
+            oForm.WaitFor(Function() False, 1)
+            oForm.Click("cmdVerifyFP_Click")
+            Assert.Contains("Verify Finger : OK", oForm.Result)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RawQueries_ShowTheMonitorAndTheHiddenButtonsReachTheReader()
         Using oDevice = Reader("--finger gina"), oForm As New FormDriver
             oForm.Control(Of ComboBox)("cboCommport").Text = FINGER_PORT
