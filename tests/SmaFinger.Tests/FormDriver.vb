@@ -47,6 +47,14 @@ Public Class FormDriver
     End Sub
 
     ''' <summary>
+    ''' Picks the port in the port box and presses Connect.
+    ''' </summary>
+    Public Sub Connect(ByVal szPort As String)
+        Control(Of ComboBox)("cboCommport").Text = szPort
+        Click("cmdConnect_Click")
+    End Sub
+
+    ''' <summary>
     ''' Lets the form's timers and dialogs run until the condition holds or the time is up.
     ''' </summary>
     Public Function WaitFor(ByVal oCondition As Func(Of Boolean), Optional ByVal iSeconds As Integer = 30) As Boolean

@@ -19,14 +19,11 @@ Public Class FormTests
     <Fact>
     Public Sub AutoTest_RunsEveryStepThroughTheDialogsToSuccess()
         Using oDevice = Reader(), oForm As New FormDriver
-            Dim oPorts = oForm.Control(Of ComboBox)("cboCommport")
-            Assert.Contains(FINGER_PORT, oPorts.Items.Cast(Of String))
-            oPorts.Text = ""
-            oForm.Click("cmdConnect_Click")
+            Assert.Contains(FINGER_PORT, oForm.Control(Of ComboBox)("cboCommport").Items.Cast(Of String))
+            oForm.Connect("")
             Assert.Contains("Please Select Commport", oForm.Result)
 
-            oPorts.Text = FINGER_PORT
-            oForm.Click("cmdConnect_Click")
+            oForm.Connect(FINGER_PORT)
             Assert.Contains("SmaFinger Connect OK", oForm.Result)
             oForm.Click("cmdAutoTest_Click")
             Assert.True(oForm.WaitFor(Function() oForm.Messages.Contains("Test Success!!"), 60), oForm.Result)
@@ -41,8 +38,7 @@ Public Class FormTests
     <Fact>
     Public Sub Dialog_CancelStopsAVerifyWaitingForAFinger()
         Using oDevice = Reader("--finger judy"), oForm As New FormDriver
-            oForm.Control(Of ComboBox)("cboCommport").Text = FINGER_PORT
-            oForm.Click("cmdConnect_Click")
+            oForm.Connect(FINGER_PORT)
             oForm.Click("cmdInfo_Click")
             oForm.Click("cmdEnrollFP_Click")
             Assert.Contains("Enroll Finger : OK", oForm.Result)
@@ -69,8 +65,7 @@ Public Class FormTests
     <Fact>
     Public Sub RawQueries_ShowTheMonitorAndTheHiddenButtonsReachTheReader()
         Using oDevice = Reader("--finger gina"), oForm As New FormDriver
-            oForm.Control(Of ComboBox)("cboCommport").Text = FINGER_PORT
-            oForm.Click("cmdConnect_Click")
+            oForm.Connect(FINGER_PORT)
             oForm.Control(Of CheckBox)("chkMonitor").Checked = True
             oForm.Control(Of TextBox)("txtFunc").Text = "3F"
             oForm.Control(Of TextBox)("txtParams").Text = "01"
@@ -100,8 +95,7 @@ Public Class FormTests
     <Fact>
     Public Sub MultiReader_AddsReadersByXidPollsAndFetchesTheirRecords()
         Using oDevice = Reader("--xids 3,4"), oForm As New FormDriver
-            oForm.Control(Of ComboBox)("cboCommport").Text = FINGER_PORT
-            oForm.Click("cmdConnect_Click")
+            oForm.Connect(FINGER_PORT)
             oForm.Click("cmdMultiReaderTest_Click")
             Assert.True(oForm.Control(Of SplitContainer)("splitTestTools").Panel1Collapsed)
             For Each szXID In {"3", "4"}
@@ -163,8 +157,7 @@ Public Class FormTests
             Assert.Contains("AID List : 4719,1000,1001,1002,1003,1004,1005,1006,4839", oForm.Result)
             Assert.Contains("size of FP AID : 336", oForm.Result)
 
-            oForm.Control(Of ComboBox)("cboCommport").Text = FINGER_PORT
-            oForm.Click("cmdConnect_Click")
+            oForm.Connect(FINGER_PORT)
             oForm.Messages.Clear()
             oForm.Click("cmdCardIssue_Click")
             Assert.True(oForm.WaitFor(Function() oForm.Messages.Any(Function(m) m.StartsWith("Issue")), 60))
