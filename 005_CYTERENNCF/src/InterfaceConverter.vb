@@ -75,7 +75,8 @@ Public Class InterfaceConverter
         Select Case m_iDataInterface
             Case InterfaceNUM.Wiegand
                 lStart = 0
-                lEnd = m_bUserData.Length
+                ' In bits, as lStart is.
+                lEnd = m_bUserData.Length * 8
                 If lEnd > 0 Then
                     ' Fields are read from bit 0, least significant bit first, in the order user,
                     ' site, system. lStart is advanced by each GetBits call. The result looks like
@@ -89,7 +90,10 @@ Public Class InterfaceConverter
                     End If
                 End If
             Case InterfaceNUM.ABA_TK2
-                szTagVal = Hex2Dec(m_bUserData)
+                ' Stored least significant byte first, as getTk2Value reads it.
+                Dim bBuffer() As Byte = CType(m_bUserData.Clone(), Byte())
+                System.Array.Reverse(bBuffer)
+                szTagVal = Hex2Dec(bBuffer)
                 If m_bTK2AutoSize Then
                     m_iTK2CodeSize = szTagVal.Length
                 Else
@@ -158,8 +162,10 @@ Public Class InterfaceConverter
     End Sub
     Public Sub setTk2Value(ByVal iTK2Value As Decimal)
         Dim bBuffer() As Byte
-        ' 4660 becomes hex 1234 and bytes {&H12, &H34}, which are stored as {&H34, &H12}.
-        bBuffer = HexToBytes(Dec2Hex(iTK2Value))
+        Dim szHex As String = Dec2Hex(iTK2Value)
+        ' 4660 becomes hex 1234 and bytes {&H12, &H34}, which are stored as {&H34, &H12}. An odd
+        ' digit count is padded to whole bytes: 300 is hex 12C, read as 012C.
+        bBuffer = HexToBytes(New String("0"c, Len(szHex) Mod 2) & szHex)
         System.Array.Reverse(bBuffer)
         m_bUserData = bBuffer
         m_iDataInterface = InterfaceNUM.ABA_TK2
@@ -348,6 +354,8 @@ E1:
     End Function
     Public Sub New(ByRef bData() As Byte)
         m_oEncode = New System.Text.ASCIIEncoding
+        ' TK2CodeSize starts at 0, which means auto sizing.
+        m_bTK2AutoSize = True
         ' Keeps the caller's array reference rather than a copy.
         m_bUserData = bData
     End Sub

@@ -154,4 +154,22 @@ Public Class LibraryTests
         Assert.Equal(oFP.FPBuffer, oFPBack.FPBuffer)
         Assert.False(New FingerprintData().fillBuffer(New Byte() {9, 0, 0, 0, 0}))
     End Sub
+
+    <Fact>
+    Public Sub InterfaceConverter_GivesBackTheWiegandAndTrack2ValuesItWasSet()
+        ' A new converter sizes track 2 by itself; odd hex digit counts and the stored byte order
+        ' read back the same through getTk2Value and getString.
+        Dim oConvert As New InterfaceConverter(New Byte() {})
+        Dim dTK2 As Decimal
+        For Each dValue In {300D, 1234567890123D}
+            oConvert.setTk2Value(dValue)
+            oConvert.getTk2Value(dTK2)
+            Assert.Equal(dValue, dTK2)
+            Assert.Equal(CStr(dValue), oConvert.getString())
+        Next
+        oConvert.setWGSetting(16, 8, 0)
+        oConvert.setWiegandValue(12345, 100, 0)
+        ' The system field has no bits, and none are left for it, so it is not shown.
+        Assert.Equal("12345-100", oConvert.getString())
+    End Sub
 End Class
