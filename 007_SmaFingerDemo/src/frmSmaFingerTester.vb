@@ -746,11 +746,14 @@ Reader_Not_Found:
     End Sub
 
     Private Sub cmdMultiReaderTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdMultiReaderTest.Click
-        ' Collapsing one SplitContainer panel expands the other, so this switches views.
+        ' Shows the other panel, then collapses this one, so this switches views (Mono's
+        ' SplitContainer does not expand the other panel by itself).
+        splitTestTools.Panel2Collapsed = False
         splitTestTools.Panel1Collapsed = True
     End Sub
 
     Private Sub cmdNormalTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdNormalTest.Click
+        splitTestTools.Panel1Collapsed = False
         splitTestTools.Panel2Collapsed = True
     End Sub
 

@@ -117,8 +117,13 @@ Public Class FormTests
             oForm.Control(Of CheckBox)("chkContinuePolling").Checked = True
             Assert.True(oForm.WaitFor(Function() oForm.Result.Contains("Reader1 Data : FF-FF-"), 10))
             oForm.Control(Of CheckBox)("chkContinuePolling").Checked = False
+            Dim oSplit = oForm.Control(Of SplitContainer)("splitTestTools")
             oForm.Click("cmdNormalTest_Click")
-            Assert.True(oForm.Control(Of SplitContainer)("splitTestTools").Panel2Collapsed)
+            Assert.True(oSplit.Panel2Collapsed)
+            Assert.False(oSplit.Panel1Collapsed)
+            oForm.Click("cmdMultiReaderTest_Click")
+            Assert.True(oSplit.Panel1Collapsed)
+            Assert.False(oSplit.Panel2Collapsed)
         End Using
     End Sub
 
