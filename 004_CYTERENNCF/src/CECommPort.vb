@@ -82,8 +82,9 @@ Public Class CECommPort
             Return m_oSerialPort.PortName
         End Get
         Set(ByVal value As String)
-            ' Callers pass the name without the colon, for example "COM3".
-            value &= ":"
+            ' Callers pass the name without the colon, for example "COM3"; the name the getter
+            ' gives back, with its colon, is taken as well.
+            value = value.TrimEnd(":"c) & ":"
             If (m_oSerialPort.IsOpen) Then
                 Try
                     m_oSerialPort.Close()

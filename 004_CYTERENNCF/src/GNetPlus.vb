@@ -27,9 +27,9 @@ Partial Public Class GNetPlus
 
 
     Public Sub New(ByVal nPlatForm As PlatformID)
-        ' Any platform other than Win32S, Win32Windows, Win32NT or WinCE creates no port here.
+        ' CECommPort on Windows CE, WinCommPort on every other platform, as New() picks.
         Select Case nPlatForm
-            Case PlatformID.Win32Windows, PlatformID.Win32NT, PlatformID.Win32S
+            Case PlatformID.Win32Windows, PlatformID.Win32NT, PlatformID.Win32S, PlatformID.Unix, PlatformID.MacOSX, PlatformID.Xbox
                 m_oCommPort = New WinCommPort
 
             Case PlatformID.WinCE
@@ -145,9 +145,8 @@ Partial Public Class GNetPlus
 
     Public Property [InBufferCount]() As Integer
         Get
-            ' Reading RxBuffer takes the pending data, so reading this count also moves
-            ' received bytes out of the pending buffer.
-            Return m_oRealCommPort.RxBuffer.Length
+            ' The port's count of pending bytes; the bytes stay for the next read.
+            Return m_oRealCommPort.InBufferCount
         End Get
         Set(ByVal Value As Integer)
         End Set

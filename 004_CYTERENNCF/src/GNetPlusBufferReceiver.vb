@@ -41,6 +41,7 @@ Public Class GNetPlusBufferReceiver
         Dim iIndex As Integer
         Dim bCopy() As Byte
         Dim iLen As Integer
+        Dim iBufferLength As Integer = bBuffer.Length
 
         ' A fresh buffer is made on each call, so plain data never carries over to the next call.
         m_oRxBuffer = New GNetPlusPackage
@@ -82,7 +83,9 @@ Public Class GNetPlusBufferReceiver
                     If Not bSuccess Then
                         For iIndex = iTestLowIndex To oTestPackage.Length - 1
                             If Not oTestPackage(iIndex).IsFullSize Then
-                                bSuccess = oTestPackage(iIndex).GNetPlusAppend(bBuffer(iCount))
+                                ' A candidate's own check waits until the open packet is full;
+                                ' it is not the open packet's success.
+                                oTestPackage(iIndex).GNetPlusAppend(bBuffer(iCount))
                                 If oTestPackage(iIndex).IsFullSize Then
                                     oTestPackage(iIndex).Tag = CStr(oTestPackage.Length - 1)
                                 End If
@@ -180,7 +183,9 @@ Public Class GNetPlusBufferReceiver
         m_oRxBuffer = Nothing
         If iAction = OnReceivedConstants.OnReceived_None Then
         Else
-            iLastStartIndex = iStartIndex
+            ' Positions in the next call follow on from this buffer's, so a nested start there is
+            ' measured from the same origin as the open packet's start.
+            iLastStartIndex = iLastStartIndex + iBufferLength
             Debug.WriteLine("Received No Finish")
         End If
         ' This is True when at least one packet was accepted during this call.

@@ -247,7 +247,7 @@ Public Class WinCommPort
         Dim oEnumComDevice As RegistryKey
         Dim sEnumPortName As String
         Dim sEnumClassName As String
-        Dim sClassName As String
+        Dim sClassName As String = ""
 
         CommPortClass = ""
         ' The port list is rebuilt when its count differs from the system's port names.
@@ -277,12 +277,13 @@ Public Class WinCommPort
                     End If
                 End If
             Next i
-            CommPortClass = ""
+            ' The class of the last matching entry, or "" when none matched.
+            CommPortClass = sClassName
 
         Catch ex As Exception
 
         Finally
-            CommPortClass = ""
+            CommPortClass = sClassName
         End Try
     End Function
     ''' <summary>

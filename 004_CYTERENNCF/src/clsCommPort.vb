@@ -391,13 +391,12 @@ Partial Public MustInherit Class clsCommPort
                         End If
                     End With
 
-                Else
+                ElseIf m_oSerialPort.IsOpen Then
                     m_oSerialPort.BreakState = True
                     m_oSerialPort.DiscardInBuffer()
                     m_oSerialPort.DiscardOutBuffer()
                     If (m_oSerialPort.IsOpen) Then
                         m_oSerialPort.Close()
-                        m_oSerialPort.PortName = ""
                         Threading.Thread.Sleep(50)
                     End If
                 End If
@@ -612,61 +611,65 @@ Partial Public MustInherit Class clsCommPort
                         ''just prevent the problem
                         If BytesToRead() > 0 And m_iEnterDataReceived = 0 Then
                             m_iEnterDataReceived = m_iEnterDataReceived + 1
-                            If m_bReSyncGNetPackage OrElse Math.Abs(m_dblLastReceivedTime - Microsoft.VisualBasic.DateAndTime.Timer) * 1000 >= m_oTimeOut Then
-                                m_bReSyncGNetPackage = False
-                            End If
-                            ReDim bRxDataTemp(BytesToRead() - 1)
+                            Try
+                                If m_bReSyncGNetPackage OrElse Math.Abs(m_dblLastReceivedTime - Microsoft.VisualBasic.DateAndTime.Timer) * 1000 >= m_oTimeOut Then
+                                    m_bReSyncGNetPackage = False
+                                End If
+                                ReDim bRxDataTemp(BytesToRead() - 1)
 
-                            ReadBytes(bRxDataTemp)
-                            RaiseOnMonitor(CYTEREN.IO.ISerialPort.CommMonitorEventConstants.ComAnswer, bRxDataTemp)
+                                ReadBytes(bRxDataTemp)
+                                RaiseOnMonitor(CYTEREN.IO.ISerialPort.CommMonitorEventConstants.ComAnswer, bRxDataTemp)
 
-                            ' The receiver always gets the whole chunk; the m_iRxMaxLen cap
-                            ' applies only to m_bRxBuffer.
-                            If Not m_oReceiver Is Nothing Then
-                                Call m_oReceiver.receiveBuffer(bRxDataTemp)
-                            End If
-
-                            If Not bRxDataTemp Is Nothing Then
-                                m_iCommEvent = ICommunicationPort.CommEventConstants.comEvReceive
-                                If m_bRxBuffer Is Nothing Then
-                                    iLen = bRxDataTemp.Length
-                                    ' With a cap of 10 and 15 new bytes, only the first 10 are
-                                    ' kept.
-                                    If m_iRxMaxLen > 0 Then
-                                        If bRxDataTemp.Length > m_iRxMaxLen Then
-                                            iLen = m_iRxMaxLen
-                                        End If
-                                    End If
-                                    ReDim m_bRxBuffer(iLen - 1)
-                                    Array.Copy(bRxDataTemp, m_bRxBuffer, iLen)
-                                Else
-                                    iLen = m_bRxBuffer.Length + bRxDataTemp.Length
-                                    ' With a cap of 10, 8 pending bytes and 5 new ones, the
-                                    ' result holds the 8 old bytes and the first 2 new ones;
-                                    ' the last 3 are dropped. Once the buffer is full, new
-                                    ' bytes are dropped entirely.
-                                    If m_iRxMaxLen > 0 Then
-                                        If (iLen) > Me.m_iRxMaxLen Then
-                                            iLen = m_iRxMaxLen
-                                        End If
-                                    End If
-                                    ReDim bTempBuf(iLen - 1)
-                                    Array.Copy(m_bRxBuffer, bTempBuf, m_bRxBuffer.Length)
-                                    If (m_bRxBuffer.Length < iLen) Then
-                                        Array.Copy(bRxDataTemp, 0, bTempBuf, m_bRxBuffer.Length, iLen - m_bRxBuffer.Length)
-                                    End If
-                                    m_bRxBuffer = bTempBuf
+                                ' The receiver always gets the whole chunk; the m_iRxMaxLen cap
+                                ' applies only to m_bRxBuffer.
+                                If Not m_oReceiver Is Nothing Then
+                                    Call m_oReceiver.receiveBuffer(bRxDataTemp)
                                 End If
 
-                                ' OnComm is raised only after m_bRxBuffer holds the new bytes,
-                                ' so handlers can take them at once.
-                                RaiseEvent OnComm(Me, m_iCommEvent)
-                            End If
+                                If Not bRxDataTemp Is Nothing Then
+                                    m_iCommEvent = ICommunicationPort.CommEventConstants.comEvReceive
+                                    If m_bRxBuffer Is Nothing Then
+                                        iLen = bRxDataTemp.Length
+                                        ' With a cap of 10 and 15 new bytes, only the first 10 are
+                                        ' kept.
+                                        If m_iRxMaxLen > 0 Then
+                                            If bRxDataTemp.Length > m_iRxMaxLen Then
+                                                iLen = m_iRxMaxLen
+                                            End If
+                                        End If
+                                        ReDim m_bRxBuffer(iLen - 1)
+                                        Array.Copy(bRxDataTemp, m_bRxBuffer, iLen)
+                                    Else
+                                        iLen = m_bRxBuffer.Length + bRxDataTemp.Length
+                                        ' With a cap of 10, 8 pending bytes and 5 new ones, the
+                                        ' result holds the 8 old bytes and the first 2 new ones;
+                                        ' the last 3 are dropped. Once the buffer is full, new
+                                        ' bytes are dropped entirely; pending bytes over a lowered
+                                        ' cap are kept.
+                                        If m_iRxMaxLen > 0 Then
+                                            If (iLen) > Me.m_iRxMaxLen Then
+                                                iLen = Math.Max(m_iRxMaxLen, m_bRxBuffer.Length)
+                                            End If
+                                        End If
+                                        ReDim bTempBuf(iLen - 1)
+                                        Array.Copy(m_bRxBuffer, bTempBuf, m_bRxBuffer.Length)
+                                        If (m_bRxBuffer.Length < iLen) Then
+                                            Array.Copy(bRxDataTemp, 0, bTempBuf, m_bRxBuffer.Length, iLen - m_bRxBuffer.Length)
+                                        End If
+                                        m_bRxBuffer = bTempBuf
+                                    End If
 
-                            ' The time and counter updates are skipped if the read above
-                            ' throws.
-                            m_dblLastReceivedTime = Microsoft.VisualBasic.DateAndTime.Timer
-                            m_iEnterDataReceived = m_iEnterDataReceived - 1
+                                    ' OnComm is raised only after m_bRxBuffer holds the new bytes,
+                                    ' so handlers can take them at once.
+                                    RaiseEvent OnComm(Me, m_iCommEvent)
+                                End If
+
+                                ' The time update is skipped if the read above throws; the counter
+                                ' is always set back, so later data is still taken.
+                                m_dblLastReceivedTime = Microsoft.VisualBasic.DateAndTime.Timer
+                            Finally
+                                m_iEnterDataReceived = m_iEnterDataReceived - 1
+                            End Try
                         Else
                             Debug.WriteLine("Don't Enter IF (.BytesToRead<=0) : " & BytesToRead())
                         End If
@@ -769,10 +772,10 @@ Partial Public MustInherit Class clsCommPort
 
     Public Property ParityReplace() As Char
         Get
-            ParityReplace = CChar(m_oSerialPort.ParityReplace.ToString)
+            ParityReplace = ChrW(m_oSerialPort.ParityReplace)
         End Get
         Set(ByVal Value As Char)
-            m_oSerialPort.ParityReplace = CByte(Value.ToString)
+            m_oSerialPort.ParityReplace = CByte(AscW(Value))
         End Set
     End Property
 

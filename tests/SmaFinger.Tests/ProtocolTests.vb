@@ -110,5 +110,16 @@ Public Class ProtocolTests
         Assert.True(oProtocol.GetReplyValues(0, bValue))
         Assert.Equal(New Byte() {0, 2, 5}, bValue)
         Assert.Equal(ChrW(15), szEvent)
+
+        ' A false start whose length takes in the reply that follows in the next read: the reply
+        ' is that nested frame alone, and the false start's bytes come back as plain data.
+        Dim oReply As New GNetPlusPackage
+        Dim oReceiver As New GNetPlusBufferReceiver(oReply)
+        oReceiver.receiveBuffer(New Byte() {&H55, &H1, &H0, ACK, &H8})
+        Dim bNext() As Byte = FeedPort.Frame(0, ACK, 7, 8).Concat({&HAA, &HBB}).ToArray()
+        Assert.True(oReceiver.receiveBuffer(bNext))
+        Assert.Equal(New Byte() {&H1, &H0, ACK, &H8}, bNext)
+        Assert.Equal(1, oReceiver.ReplyCount)
+        Assert.Equal(New Byte() {7, 8}, oReply.Datas)
     End Sub
 End Class
