@@ -60,8 +60,8 @@ Partial Public Class SFMAD
             Return szAppAID
         End Get
         Set(ByVal value As String)
-            ' Any length other than 4 is ignored. Nothing throws on value.Length.
-            If value.Length = 4 Then
+            ' Any length other than 4, Nothing included, is ignored.
+            If Len(value) = 4 Then
                 szAppAID = value
             End If
         End Set
@@ -311,7 +311,7 @@ Partial Public Class SFMAD
             .mfAddTryKey(DEFAULT_SFP_ADMIN_KEY)
             .mfAddTryKey(szAppAdminKey)
             .mfAddTryKey(szMadAdminKey)
-            bResult = MyBase.madFormat(, bForce, reserveSecNum, reserveAID)
+            bResult = MyBase.madFormat(iState, bForce, reserveSecNum, reserveAID)
             .mfRemoveAllTryKey()
         End With
 

@@ -87,7 +87,8 @@ Public Class InterfaceConverter
         Select Case m_iDataInterface
             Case InterfaceNUM.Wiegand
                 iStart = 0
-                iBufLen = m_bUserData.Length
+                ' In bits, as iStart is; a converter without data gives "".
+                iBufLen = If(m_bUserData Is Nothing, 0, m_bUserData.Length * 8)
 
                 If iBufLen > 0 Then
                     ' iStart is passed by reference and moved past each field, so the next field
@@ -104,8 +105,10 @@ Public Class InterfaceConverter
                 End If
 
             Case InterfaceNUM.ABA_TK2
-                ' Here the first stored byte is the most significant.
-                szData = Hex2Dec(m_bUserData)
+                ' Stored least significant byte first, as getTk2Value reads it.
+                Dim bTmp() As Byte = CType(m_bUserData.Clone(), Byte())
+                Array.Reverse(bTmp)
+                szData = Hex2Dec(bTmp)
                 If m_bTK2AutoSize = True Then
                     m_iTK2CodeSize = szData.Length
                 Else
@@ -137,7 +140,8 @@ Public Class InterfaceConverter
         iSysValue = 0
 
         iStart = 0
-        iBufLen = m_bUserData.Length
+        ' In bits, as iStart is: the site and system fields are read while bits are left.
+        iBufLen = m_bUserData.Length * 8
 
         If iBufLen > 0 Then
             iUserValue = GetBits(m_bUserData, iStart, m_iWGUserBit)
@@ -194,7 +198,9 @@ Public Class InterfaceConverter
     Public Sub setTk2Value(ByVal iTK2Value As Decimal)
         Dim bTmp() As Byte
 
-        bTmp = HexToBytes(Dec2Hex(iTK2Value))
+        Dim szHex As String = Dec2Hex(iTK2Value)
+        ' An odd digit count is padded to whole bytes: 300 is hex 12C, read as 012C.
+        bTmp = HexToBytes(New String("0"c, Len(szHex) Mod 2) & szHex)
         ' Stores the least significant byte first, the order getTk2Value reverses back.
         Array.Reverse(bTmp)
         m_bUserData = bTmp
@@ -397,6 +403,8 @@ SaveBitsErr:
     End Function
 
     Public Sub New(ByRef bData() As Byte)
+        ' TK2CodeSize starts at 0, which means auto sizing.
+        m_bTK2AutoSize = True
         ' Arrays are references, so this shares the caller's array instead of copying it.
         m_bUserData = bData
     End Sub

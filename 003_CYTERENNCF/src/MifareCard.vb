@@ -239,6 +239,7 @@ Public Class MifareCard
             If BlockValue.Length = nBlkSize Then
                 Array.Copy(BlockValue, 0, m_bytFullBlock, nIndex, nBlkSize)
                 m_bHasRead(nAbsBlkNum) = True
+                bIsSet = True
             End If
         End If
         Return bIsSet
@@ -444,6 +445,8 @@ Public Class MifareCard
             If SectorNum = -1 Then SectorNum = nCurSectorNum
             If KeyType = KeyTypeConstants.KEY_NONE Then KeyType = nCurKeyType
         End If
+        ' Without a login no current sector stands in for the default, so nothing is stored.
+        If SectorNum < 0 Then Return False
         Select Case KeyType
             Case KeyTypeConstants.KEY_A
                 ' Keys are 12-character strings, the same length as DEFAULT_NEWCARD_KEY. Any other

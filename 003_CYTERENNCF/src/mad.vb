@@ -291,10 +291,11 @@ Public Class MAD
             End If
 
             ' m_bIsInitial is set even when writeDirectory fails, so later calls don't read the
-            ' card again. The return value still carries the write result. Each successful read
-            ' ends by writing the directory back with a fresh CRC.
+            ' card again. The return value still carries the write result. With the MAD admin key
+            ' each successful read ends by writing the directory back with a fresh CRC; a
+            ' read-only card is still initialised from what was read.
             If bRet Then
-                bRet = writeDirectory()
+                If m_bIsMADAdmin Then bRet = writeDirectory()
                 m_bIsInitial = True
             End If
         End If
@@ -477,7 +478,7 @@ Public Class MAD
         bTmpSize = 0
         ' With size > 0 the buffer is allocated up front and copies stop once size bytes are
         ' placed. With size 0 it grows by one sector per step.
-        If size > 0 Then ReDim bytResult(size)
+        If size > 0 Then ReDim bytResult(size - 1)
         nSectorNum = Me.madGetNextSectorNum(szAID, True)
         Do Until nSectorNum = -1
             bytTmpData = Me.m_oCard.getSectorBlock(nSectorNum, 0, 0, bRet)
@@ -724,6 +725,8 @@ Public Class MAD
                                 End If
 
                                 dataSize = dataSize + (data.Length + 2)
+                                ' A record of another type is passed: the next byte is a header.
+                                szLength = 0
 
                             Else
                                 bRet = False
@@ -778,9 +781,10 @@ ReadEnd:
                         ' The array has n + 2 bytes: header, n text bytes, and a final byte left
                         ' zero as terminator.
                         ReDim data(data1.Length + 1)
-                        ' Type goes in the top two bits, text length in the low six. SEX (2) with
-                        ' 5 bytes of text gives &H85.
-                        data(0) = (data1.Length And &H3F Or ((dataType(i) << 6) And &HC0))
+                        ' Type goes in the top two bits, text length plus one (the terminator) in
+                        ' the low six, as madGetACSIIData reads it. SEX (2) with 5 bytes of text
+                        ' gives &H86.
+                        data(0) = ((data1.Length + 1) And &H3F Or ((dataType(i) << 6) And &HC0))
                         Array.Copy(data1, 0, data, 1, data1.Length)
 
                         'write
@@ -795,7 +799,7 @@ ReadEnd:
                             bRet = False
                             Exit For
                         End If
-                        If length > 0 Then If i = length Then Exit For
+                        If length > 0 Then If i = length - 1 Then Exit For
                     End If
                 Next
             End If

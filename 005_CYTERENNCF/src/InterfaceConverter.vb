@@ -75,8 +75,8 @@ Public Class InterfaceConverter
         Select Case m_iDataInterface
             Case InterfaceNUM.Wiegand
                 lStart = 0
-                ' In bits, as lStart is.
-                lEnd = m_bUserData.Length * 8
+                ' In bits, as lStart is; a converter without data gives "".
+                lEnd = If(m_bUserData Is Nothing, 0, m_bUserData.Length * 8)
                 If lEnd > 0 Then
                     ' Fields are read from bit 0, least significant bit first, in the order user,
                     ' site, system. lStart is advanced by each GetBits call. The result looks like

@@ -181,7 +181,9 @@ Public Class MAD
                 End If
             End If
             If bResult Then
-                bResult = writeDirectory()
+                ' The directory is written back only with the MAD admin key; a read-only card is
+                ' still initialised from what was read.
+                If m_bIsMADAdmin Then bResult = writeDirectory()
                 m_bIsInitial = True
             End If
         End If
@@ -319,7 +321,7 @@ Public Class MAD
         Dim Data() As Byte = Nothing
         ActualSize = 0
         If size > 0 Then
-            ReDim Data(size)
+            ReDim Data(size - 1)
         End If
         currentSector = madGetNextSectorNum(szAID, True, False, True)
         Do Until currentSector = -1
@@ -644,7 +646,7 @@ exitloop:
                         result = False
                         Exit For
                     End If
-                    If length > 0 AndAlso recordIdx = length Then Exit For
+                    If length > 0 AndAlso recordIdx = length - 1 Then Exit For
                 End If
             Next
         End If

@@ -478,6 +478,8 @@ Public Class MifareCard
             If SectorNum = -1 Then SectorNum = nCurSectorNum
             If KeyType = KeyTypeConstants.KEY_NONE Then KeyType = nCurKeyType
         End If
+        ' Without a login no current sector stands in for the default, so nothing is stored.
+        If SectorNum < 0 Then Return False
         Select Case KeyType
             Case KeyTypeConstants.KEY_A
                 If Not m_szKeyA Is Nothing AndAlso SectorNum < m_szKeyA.Length AndAlso Len(KeyValue) = 12 Then
