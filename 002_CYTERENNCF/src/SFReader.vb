@@ -151,6 +151,7 @@ Public Class SFReader
         Dim oKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\SmaFinger\SF500x")
         m_szLastCommPort = oKey.GetValue("LastCommPort", "COM1").ToString
         m_szLastPCommPort = oKey.GetValue("LastPCommPort", "COM1").ToString
+        oKey.Close()
 
         Me.setCommPort(m_oCommPort)
         GNetTimeout = 5000
@@ -478,9 +479,11 @@ Public Class SFReader
 
         iTimeout = GNetTimeout
         GNetTimeout = CType(m_lBIOTimeout, Integer)
-        ' The FID goes low byte first (5 becomes 05 00), unlike ReadFinger, GetUserData and
-        ' Delete, which reverse it.
-        bVerify = Me.Query(&HA1, BitConverter.GetBytes(iFID), 2, 0)
+        ' The FID goes high byte first (5 becomes 00 05), as ReadFinger, GetUserData and Delete
+        ' send it.
+        Dim bFID() As Byte = BitConverter.GetBytes(CUShort(iFID))
+        Array.Reverse(bFID)
+        bVerify = Me.Query(&HA1, bFID, 2, 0)
         GNetTimeout = iTimeout
 
         m_iBusy -= 1
@@ -546,18 +549,21 @@ Public Class SFReader
 
     ''' <summary>
     ''' An entry matching this finger number and user data is deleted and the new template
-    ''' stored. User data is written only when no entry was found. If Delete fails, the old FID
-    ''' is returned.
+    ''' stored with that user data. User data is written only when the store gave a FID (0 is a
+    ''' failed store). If Delete fails, the old FID is returned.
     ''' </summary>
     Public Function AppendFinger(ByRef bFingerBuffer() As Byte, ByVal bFingerNO As Byte, ByRef bUserData() As Byte) As Integer
         Dim iFID As Integer
 
         iFID = Me.FindFID(bFingerNO, bUserData)
         If iFID >= 0 Then
-            If Me.Delete(iFID) Then iFID = Me.StoreFinger(bFingerBuffer)
+            If Me.Delete(iFID) Then
+                iFID = Me.StoreFinger(bFingerBuffer)
+                If iFID > 0 Then Me.SetUserData(iFID, bFingerNO, bUserData)
+            End If
         Else
             iFID = Me.StoreFinger(bFingerBuffer)
-            Me.SetUserData(iFID, bFingerNO, bUserData)
+            If iFID > 0 Then Me.SetUserData(iFID, bFingerNO, bUserData)
         End If
         Return iFID
     End Function
@@ -794,8 +800,8 @@ Public Class SFReader
                     If bResult Then
                         ' The device timeout gets a 1000 ms margin, so a reported 15000
                         ' becomes 16000 for every biometric command.
-                        m_lBIOTimeout = iInfo.iBIO_Timeout + 1000
                         If iInfo.iBIO_Timeout < 3000 Then iInfo.iBIO_Timeout = DEFAULT_MAX_ENROLL_TIMEOUT
+                        m_lBIOTimeout = iInfo.iBIO_Timeout + 1000
                         m_lMax_Template_Size = iInfo.iMax_Template_Size
                         m_lMax_Template_Card = iInfo.iMax_Template_Card
                         m_lMax_Template_Reader = iInfo.iMax_Template_Reader
@@ -1273,6 +1279,8 @@ Public Class SFReader
                 Dim bID(3), bTemp(value.Length - 3) As Byte
 
                 Array.Copy(value, 0, bID, 0, 2)
+                ' High byte first, as the getter writes it.
+                Array.Reverse(bID, 0, 2)
                 iFID = BitConverter.ToInt32(bID, 0)
                 Array.Copy(value, 2, bTemp, 0, value.Length - 2)
                 tUserData.Datas = bTemp

@@ -384,8 +384,10 @@ Public Class SFReader
         Dim iTimeout As Long
         iTimeout = GNetTimeout
         GNetTimeout = m_lBIOTimeout
-        VerifyFinger = Query(&HA1,
-                             BitConverter.GetBytes(iFID), 2)
+        ' The FID goes high byte first, as ReadFinger and Delete send it.
+        Dim bFID() As Byte = BitConverter.GetBytes(CUShort(iFID))
+        Array.Reverse(bFID)
+        VerifyFinger = Query(&HA1, bFID, 2)
         GNetTimeout = iTimeout
         m_iBusy -= 1
     End Function
@@ -472,10 +474,12 @@ Public Class SFReader
                 bRet = Delete(i)
                 If bRet Then
                     i = StoreFinger(bFingerBuffer)
+                    ' The new template takes over the deleted entry's user data.
+                    If i > 0 Then SetUserData(i, bFingerNO, bUserData)
                 End If
             Else
                 i = StoreFinger(bFingerBuffer)
-                SetUserData(i, bFingerNO, bUserData)
+                If i > 0 Then SetUserData(i, bFingerNO, bUserData)
             End If
         End If
         Return i
@@ -735,7 +739,7 @@ Public Class SFReader
                 If bRet Then
                     Dim oTmp() As Byte = Nothing
                     GetReplyValue(oTmp)
-                    iTmp = Val("&H" & BitConverter.ToString(oTmp))
+                    iTmp = Val("&H" & Replace(BitConverter.ToString(oTmp), "-", ""))
                     Exit For
                 Else
                     Threading.Thread.Sleep(50)

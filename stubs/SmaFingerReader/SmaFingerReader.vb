@@ -495,7 +495,7 @@ Module SmaFingerReader
                 Dim bStore As Boolean = bData.Length > 0 AndAlso bData(0) = 0
                 RunBio(oReader, Sub() Enroll(oReader, bStore))
             Case &HA1
-                Dim iFID As Integer = BitConverter.ToUInt16(bData, 0)
+                Dim iFID As Integer = (CInt(bData(0)) << 8) Or bData(1)
                 Dim bAgainst() As Byte = Nothing
                 If iFID = &HFFFF Then
                     bAgainst = RegisterTemplate(oReader)

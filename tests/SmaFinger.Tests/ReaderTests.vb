@@ -78,8 +78,9 @@ Public Class ReaderTests
             Assert.Equal(bUserData, bRead)
             Assert.Equal(2, bFingerNo)
             Assert.Equal(iFID, oReader.FindFID(1, bUserData))
-            ' A second store of the same finger and user replaces the first.
+            ' A second store of the same finger and user replaces the first, user data and all.
             Assert.Equal(iFID, oReader.AppendFinger(bTemplate, 1, bUserData))
+            Assert.Equal(iFID, oReader.FindFID(1, bUserData))
 
             Dim bTemplateBack() As Byte = Nothing
             Assert.True(oReader.GetFingerTmp(iFID, bTemplateBack))
@@ -203,6 +204,11 @@ Public Class ReaderTests
             Assert.Equal(iFID, oReader.Identify(False))
             Assert.True(oReader.Delete(iFID))
             Assert.Equal(-1, oReader.Identify(False))
+
+            Dim bUserData = BitConverter.GetBytes(10056932)
+            iFID = oReader.AppendFinger(bTemplate, 1, bUserData)
+            Assert.Equal(iFID, oReader.AppendFinger(bTemplate, 1, bUserData))
+            Assert.Equal(iFID, oReader.FindFID(1, bUserData))
             oReader.CommPort.PortOpen = False
         End Using
     End Sub
