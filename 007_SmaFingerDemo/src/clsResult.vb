@@ -82,13 +82,14 @@ ErrHandler:
             Dim lErr As Boolean
             On Error GoTo ErrHandler
             If IsNumeric(Index) Then
-                ' This is the same zero-based shift as the getter. The item is stored under its
-                ' one-based position as a string key, so index 0 gets key "1". Positions past
-                ' Count are ignored.
+                ' This is the same zero-based shift as the getter. The new value goes in at that
+                ' position and the item there is removed, so index 0 replaces item 1. Positions
+                ' past Count are ignored.
                 Index = Index + 1
                 Select Case Index
                     Case 1 To m_collResult.Count
-                        m_collResult.Add(Value, CStr(CInt(Index)))
+                        m_collResult.Add(Value, , CInt(Index))
+                        m_collResult.Remove(CInt(Index) + 1)
                 End Select
             Else
                 m_collResult.Add(Value, CStr(Index))

@@ -58,7 +58,7 @@ Public Class frmSmaFingerTester
                 ' unchanged.
                 If Val("&H" & value) <> 0 Then
                     Dim bTemp() As Byte
-                    bTemp = BitConverter.GetBytes(Val("&H" & value))
+                    bTemp = BitConverter.GetBytes(CLng(Val("&H" & value)))
                     Array.Reverse(bTemp)
                     Array.Copy(bTemp, bTemp.Length - 4, bXID, 0, 4)
                 End If
@@ -909,7 +909,7 @@ Public Class frmSmaFingerTester
             .AppAID = 4703
 
             'Read APP block
-            bData = .readFPBlock()
+            bData = .readAPPBlock(.AppAID)
 
             If Not bData Is Nothing AndAlso bData.Length > 0 Then
                 MsgBox("Read APP OK")
@@ -1248,7 +1248,12 @@ Public Class frmSmaFingerTester
     End Function
 
     Private Sub cmdPolling_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdPolling.Click
-        Polling()
+        ' m_bPolling keeps this poll and the timer's from running inside each other.
+        If m_bPolling = False Then
+            m_bPolling = True
+            Polling()
+            m_bPolling = False
+        End If
     End Sub
 
     Private Sub cmdGetData_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdGetData.Click

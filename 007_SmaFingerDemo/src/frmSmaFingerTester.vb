@@ -600,10 +600,10 @@ Reader_Not_Found:
                 showResult("Reader Modal :" & m_oSFReader.MachineModalStr(-2))
                 m_szSetPort = szPort
 
-                ' Repeats the scan with the flag off once m_szSetPort is recorded. m_iNewRID
-                ' restarts at 1 while lstReaders keeps its entries.
+                ' Repeats the scan with the flag off once m_szSetPort is recorded. lstReaders keeps
+                ' its entries, so m_iNewRID goes on after the RIDs they hold.
                 m_oSFReader.AutoScan(iMachineType, iReaderModal, szPort, False)
-                m_iNewRID = 1
+                m_iNewRID = lstReaders.Items.Count + 1
             Else
                 showResult("SmaFinger Connect NG")
             End If
@@ -621,7 +621,7 @@ Reader_Not_Found:
             .AppAdminKey = "FFFFFFFFFFF1"
             .AppUserKey = "FFFFFFFFFFF2"
             .AppAID = CStr(&H126F)
-            Dim bytAppData As Byte() = .readFPBlock()
+            Dim bytAppData As Byte() = .readAPPBlock(.AppAID)
 
             If (Not bytAppData Is Nothing AndAlso bytAppData.Length > 0) Then
                 MsgBox("Read APP OK")
@@ -929,7 +929,12 @@ Reader_Not_Found:
     End Function
 
     Private Sub cmdPolling_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdPolling.Click
-        Polling()
+        ' m_bPolling keeps this poll and the timer's from running inside each other.
+        If m_bPolling = False Then
+            m_bPolling = True
+            Polling()
+            m_bPolling = False
+        End If
     End Sub
 
     Private Sub cmdGetData_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdGetData.Click
@@ -937,10 +942,10 @@ Reader_Not_Found:
     End Sub
 
     Private Sub chkContinuePolling_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkContinuePolling.CheckedChanged
-        ' Seconds times 1000, so "1.5" gives 1500 ms. Zero or non-numeric text gives 0, which
-        ' Timer rejects with ArgumentOutOfRangeException. The text is read only when the box is
+        ' Seconds times 1000, so "1.5" gives 1500 ms. Zero or non-numeric text, which gives no
+        ' whole millisecond, keeps the interval set before. The text is read only when the box is
         ' toggled.
-        timerPolling.Interval = Val(txtInterval.Text) * 1000
+        If Val(txtInterval.Text) * 1000 >= 1 Then timerPolling.Interval = Val(txtInterval.Text) * 1000
         m_bContinuePolling = chkContinuePolling.Checked
     End Sub
 
@@ -1038,10 +1043,11 @@ MySub_End:
 
         Dim szCmds As String
 
-        aCMD = Split(szCMD, ",")
+        ' A blank line sends nothing. A line without a comma sends the command without params.
+        If Trim(szCMD) = "" Then Return True
+        aCMD = Split(szCMD & ",", ",")
 
-        ' Input is "cmd,params" in hex and must contain a comma, since aCMD(1) is always read. The
-        ' command is masked to one byte. Params are taken two digits at a time, and an odd count
+        ' Input is "cmd,params" in hex. The command is masked to one byte. Params are taken two digits at a time, and an odd count
         ' is padded with "0": "10,0102F" sends 0x10 with {01,02,F0}. Empty params send a
         ' zero-length payload.
         bCMd = CByte(Val("&H" & aCMD(0)) And 255)
@@ -1068,7 +1074,7 @@ MySub_End:
         If m_oSFReader.PortOpen = False Then
             m_oSFReader.AutoScan(-1, -1, "", False)
         End If
-        If m_oSFReader.PortOpen Then
+        If m_oSFReader.PortOpen AndAlso txtCMDs.Lines.Length > 0 Then
             m_oSFReader.IsMonitorIO = True
             Dim ix As Integer
             ix = 0

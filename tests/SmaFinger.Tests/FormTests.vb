@@ -75,6 +75,12 @@ Public Class FormTests
             oForm.Control(Of TextBox)("txtCMDs").Lines = {"D3,", "01,"}
             oForm.Click("cmdQuery2_Click")
             Assert.Contains("(Request)01-00-D3-00", oForm.Result)
+            ' A line without a comma sends the command alone; an empty box sends nothing.
+            oForm.Control(Of TextBox)("txtCMDs").Text = "D4"
+            oForm.Click("cmdQuery2_Click")
+            Assert.Contains("(Request)01-00-D4-00", oForm.Result)
+            oForm.Control(Of TextBox)("txtCMDs").Text = ""
+            oForm.Click("cmdQuery2_Click")
 
             oForm.Click("Button1_Click")
             oForm.Click("Button2_Click")
@@ -94,7 +100,7 @@ Public Class FormTests
 
     <Fact>
     Public Sub MultiReader_AddsReadersByXidPollsAndFetchesTheirRecords()
-        Using oDevice = Reader("--xids 3,4"), oForm As New FormDriver
+        Using oDevice = Reader("--xids 3,4,5"), oForm As New FormDriver
             oForm.Connect(FINGER_PORT)
             oForm.Click("cmdMultiReaderTest_Click")
             Assert.True(oForm.Control(Of SplitContainer)("splitTestTools").Panel1Collapsed)
@@ -117,6 +123,16 @@ Public Class FormTests
             oForm.Control(Of CheckBox)("chkContinuePolling").Checked = True
             Assert.True(oForm.WaitFor(Function() oForm.Result.Contains("Reader1 Data : FF-FF-"), 10))
             oForm.Control(Of CheckBox)("chkContinuePolling").Checked = False
+            ' An empty interval keeps the one set before.
+            oForm.Control(Of TextBox)("txtInterval").Text = ""
+            oForm.Control(Of CheckBox)("chkContinuePolling").Checked = True
+            oForm.Control(Of CheckBox)("chkContinuePolling").Checked = False
+
+            ' A reader added after Connect is pressed again gets the next RID, not a listed one.
+            oForm.Connect(FINGER_PORT)
+            oForm.Control(Of TextBox)("txtXIDNo").Text = "5"
+            oForm.Click("cmdAddReader_Click")
+            Assert.StartsWith("3,5", oReaders.Items(2).ToString())
             Dim oSplit = oForm.Control(Of SplitContainer)("splitTestTools")
             oForm.Click("cmdNormalTest_Click")
             Assert.True(oSplit.Panel2Collapsed)
@@ -140,14 +156,14 @@ Public Class FormTests
             Assert.Contains("Card Event : Card Remove", oForm.Result)
 
             ' On the blank card, Write Block formats it with the application only, so sector 2
-            ' stays free under the MAD keys, and no fingerprint area is there to read yet.
+            ' stays free under the MAD keys, and Read Block reads the application block back.
             oForm.Click("cmdWriteBlock_Click")
             Assert.True(oForm.WaitFor(Function() oForm.Messages.Count = 3, 60))
             Assert.Equal({"Write APP OK", "Write Block OK"}, oForm.Messages.Skip(1))
             oForm.Messages.Clear()
             oForm.Click("cmdReadBlock_Click")
             Assert.True(oForm.WaitFor(Function() oForm.Messages.Count = 2))
-            Assert.Equal({"Read APP NG", "Read Block OK"}, oForm.Messages)
+            Assert.Equal({"Read APP OK", "Read Block OK"}, oForm.Messages)
 
             Dim oProgress As New List(Of Integer)
             AddHandler oForm.Form.m_oMFReader.OnMessages, Sub(t, szMessage, i) If szMessage = "Format" Then oProgress.Add(oForm.Control(Of ProgressBar)("progBar").Value)
