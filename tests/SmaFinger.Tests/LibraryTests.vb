@@ -86,6 +86,10 @@ Public Class LibraryTests
             Assert.Equal(szFields, szRead)
             Assert.True(oOther.madGetACSIIData("1000", szRead, MAD.ASCII_DATA_TYPE.GIVEN_NAME))
             Assert.Equal({"John"}, szRead)
+            ' A record limit writes that many records.
+            Assert.True(oMAD.madSetACSIIData("1000", szFields, iTypes, 2))
+            Assert.True(oMAD.madGetACSIIData("1000", szRead))
+            Assert.Equal({"Doe", "John"}, szRead)
 
             Dim iFree As Integer
             oMAD.madEnumAID(iFree)
@@ -171,5 +175,7 @@ Public Class LibraryTests
         oConvert.setWiegandValue(12345, 100, 0)
         ' The system field has no bits, and none are left for it, so it is not shown.
         Assert.Equal("12345-100", oConvert.getString())
+        ' Application data without user data gives an empty text.
+        Assert.Equal("", New ApplicationData().UserDataEx.getString())
     End Sub
 End Class

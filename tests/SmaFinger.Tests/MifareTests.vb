@@ -157,6 +157,11 @@ Public Class MifareTests
             oMAD.MFReader.CommPort.PortOpen = False
         End Using
         Using oDevice As New DeviceStandIn("MifareReaderStandIn", "--card " & szCard)
+            ' Without the MAD admin key the directory is read all the same.
+            Dim oReadOnly = Open(oDevice)
+            Assert.True(oReadOnly.madInitial(False))
+            Assert.Equal({"4719", "1000", "4839"}, oReadOnly.madEnumAID(0))
+            oReadOnly.MFReader.CommPort.PortOpen = False
             Dim oMAD = Open(oDevice)
             oMAD.MadAdminKey = MAD_ADMIN_KEY
             Assert.True(oMAD.MFReader.mfRequestEx(0) <> 0)
