@@ -58,6 +58,32 @@ Public Class TcpPortTests
     End Sub
 
     <Fact>
+    Public Sub PlainBytes_WaitInTheBufferUpToItsCap()
+        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        Dim oPort As New WinCommPort
+        oPort.PortName = "TCP:127.0.0.1:" & CType(oListener.LocalEndpoint, IPEndPoint).Port
+        oPort.PortOpen = True
+        Using oClient = oListener.AcceptTcpClient(), oStream = oClient.GetStream()
+            oStream.Write({&H41, &H42, &H43, &H44}, 0, 4)
+            Dim oWatch = Diagnostics.Stopwatch.StartNew()
+            Do Until oPort.InBufferCount = 4 OrElse oWatch.ElapsedMilliseconds > 5000
+                Windows.Forms.Application.DoEvents()
+            Loop
+            ' A cap lowered under the pending bytes keeps them and drops what comes after.
+            oPort.InBufferLen = 2
+            oStream.Write({&H45}, 0, 1)
+            oWatch.Restart()
+            Do Until oWatch.ElapsedMilliseconds > 500
+                Windows.Forms.Application.DoEvents()
+            Loop
+            Assert.Equal(New Byte() {&H41, &H42, &H43, &H44}, oPort.RxBuffer)
+        End Using
+        oPort.PortOpen = False
+        oListener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub Enumeration_ListsTheConfiguredTcpPortsAfterTheComPorts()
         Dim szPorts = New GNetPlus().EnumCommPortEx()
         Assert.Equal({"TCP:127.0.0.1:47011", "TCP:127.0.0.1:47012"}, szPorts.Skip(szPorts.Length - 2))
