@@ -481,7 +481,8 @@ Public Class SFReader
         GNetTimeout = CType(m_lBIOTimeout, Integer)
         ' The FID goes high byte first (5 becomes 00 05), as ReadFinger, GetUserData and Delete
         ' send it.
-        Dim bFID() As Byte = BitConverter.GetBytes(CUShort(iFID))
+        Dim bFID(1) As Byte
+        Array.Copy(BitConverter.GetBytes(iFID), bFID, 2)
         Array.Reverse(bFID)
         bVerify = Me.Query(&HA1, bFID, 2, 0)
         GNetTimeout = iTimeout

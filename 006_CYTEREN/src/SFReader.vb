@@ -385,7 +385,8 @@ Public Class SFReader
         iTimeout = GNetTimeout
         GNetTimeout = m_lBIOTimeout
         ' The FID goes high byte first, as ReadFinger and Delete send it.
-        Dim bFID() As Byte = BitConverter.GetBytes(CUShort(iFID))
+        Dim bFID(1) As Byte
+        Array.Copy(BitConverter.GetBytes(iFID), bFID, 2)
         Array.Reverse(bFID)
         VerifyFinger = Query(&HA1, bFID, 2)
         GNetTimeout = iTimeout

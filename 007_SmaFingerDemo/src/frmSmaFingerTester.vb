@@ -1047,9 +1047,9 @@ MySub_End:
         If Trim(szCMD) = "" Then Return True
         aCMD = Split(szCMD & ",", ",")
 
-        ' Input is "cmd,params" in hex. The command is masked to one byte. Params are taken two digits at a time, and an odd count
-        ' is padded with "0": "10,0102F" sends 0x10 with {01,02,F0}. Empty params send a
-        ' zero-length payload.
+        ' Input is "cmd,params" in hex. The command is masked to one byte. Params are taken two
+        ' digits at a time, and an odd count is padded with "0": "10,0102F" sends 0x10 with
+        ' {01,02,F0}. Empty params send a zero-length payload.
         bCMd = CByte(Val("&H" & aCMD(0)) And 255)
         ' Starts from an empty array that grows by one byte per digit pair.
         ReDim bCMDs(-1)
