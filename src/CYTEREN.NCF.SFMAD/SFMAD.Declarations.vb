@@ -1,6 +1,3 @@
-Imports CYTEREN.NCF.MIFARE
-Imports CYTEREN.NCF.MADConsts
-
 ''' <summary>
 ''' 磁卡的載入器，繼承MAD類別
 ''' </summary>
@@ -14,7 +11,7 @@ Partial Public Class SFMAD
     Private szMadAdminKey As String 'MAD管理密鑰
     Private szAppAID As String      '指定AID
 
-    Private m_szModal As String     'the Mifare reader's model, found by AutoScan
+    Private m_szModel As String     'the Mifare reader's model, found by AutoScan
 
     Public Const DEFAULT_SFP_AID As String = "4839"         'fingerprint data AID
     Public Const DEFAULT_SFP_ADMIN_KEY As String = "A0B0C0D0E0F0"

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports CYTEREN.PCSC
-Imports CYTEREN.NCF.Mifare1
 Imports VB = Microsoft.VisualBasic
 
 ''' <summary>
@@ -173,11 +171,11 @@ Partial Public Class SFMAD
             .PortOpen = True
             If .PortOpen Then
                 ' Any polling result other than -1 counts as a reply.
-                If CType(m_oReader, GNetPlusProtocol).Polling(0) <> -1 Then
-                    szVersion = CType(m_oReader, GNetPlusProtocol).GetVersion()
+                If m_oReader.Polling(0) <> -1 Then
+                    szVersion = m_oReader.GetVersion()
                     Select Case True
                         Case InStr(szVersion, "PGM0487") > 0, InStr(szVersion, "PGM-T0487") > 0
-                            m_szModal = "PCR310/PRW106"
+                            m_szModel = "PCR310/PRW106"
                             bResult = True
                     End Select
                 End If
@@ -193,11 +191,10 @@ Partial Public Class SFMAD
 
     Public Overloads Function readFPBlock() As Byte()
         Dim oData() As Byte = Nothing
-        Dim bResult As Boolean = False
 
         ' The fingerprint area is always read with the default fingerprint admin key.
         m_oReader.mfAddTryKey(DEFAULT_SFP_ADMIN_KEY)
-        bResult = madGetDATA(DEFAULT_SFP_AID, oData, 0, 0)
+        madGetDATA(DEFAULT_SFP_AID, oData, 0, 0)
         m_oReader.mfRemoveAllTryKey()
         Return oData
     End Function
@@ -205,10 +202,10 @@ Partial Public Class SFMAD
     ''' <summary>
     ''' The parameter shadows the field, so reads use this AID, not the AppAID property.
     ''' </summary>
-    Public Overloads Function readAPPBlock(Optional ByVal szAppAID As String = "4703") As Byte()
+    Public Overloads Function readAPPBlock(Optional ByVal szAppAID As String = DEFAULT_CT_MAD_AID) As Byte()
         Dim oData() As Byte = Nothing
         m_oReader.mfAddTryKey(szAppAdminKey)
-        Dim bResult As Boolean = madGetDATA(szAppAID, oData, 0, 0)
+        madGetDATA(szAppAID, oData, 0, 0)
         m_oReader.mfRemoveAllTryKey()
         Return oData
     End Function
@@ -218,7 +215,7 @@ Partial Public Class SFMAD
     ''' iSectorCount are used only for CT_AID. There, an empty szAID assigns nothing and returns
     ''' False.
     ''' </summary>
-    Public Function AssignAID(ByVal iAIDCode As AssignCode, Optional ByVal szAID As String = "", Optional ByVal szKeyAdmin As String = "FFFFFFFFFFFF", Optional ByVal iSectorCount As Integer = 1) As Boolean
+    Public Function AssignAID(ByVal iAIDCode As AssignCode, Optional ByVal szAID As String = "", Optional ByVal szKeyAdmin As String = MifareCard.DEFAULT_NEWCARD_KEY, Optional ByVal iSectorCount As Integer = 1) As Boolean
         Dim iRst As Integer = 0
         Select Case iAIDCode
             Case AssignCode.APP_AID

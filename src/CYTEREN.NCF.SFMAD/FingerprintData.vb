@@ -121,12 +121,12 @@ Public Class FingerprintData
             System.Array.Copy(BitConverter.GetBytes(m_iFingerDataSize), 0, m_bFPBuffer, FP_INDEX.FingerSize, 2)
 
             ' Type 1 + Action 1 + NO. 1 + FingerSize 2 
-            iLength = value + 5 - 1
+            iLength = value + FP_INDEX.FingerData - 1
 
             ' The new buffer keeps the 5 header bytes but drops earlier finger data. FingerDatas
             ' must therefore be set after FingerSize.
             Dim bTempBuffer(iLength) As Byte
-            System.Array.Copy(m_bFPBuffer, 0, bTempBuffer, 0, 5)
+            System.Array.Copy(m_bFPBuffer, 0, bTempBuffer, 0, FP_INDEX.FingerData)
             m_bFPBuffer = bTempBuffer
         End Set
     End Property
