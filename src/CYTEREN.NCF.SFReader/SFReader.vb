@@ -14,7 +14,7 @@ Public Class SFReader
     ''' <summary>
     ''' Last successful FindFID key, reused by FindNextFID.
     ''' </summary>
-    Private bLastFNO As Integer
+    Private iLastFNO As Integer
     Private bLastUserData As Byte()
 
 #Region " Internal constant variables "
@@ -155,7 +155,7 @@ Public Class SFReader
 
         Me.setCommPort(m_oCommPort)
         GNetTimeout = 5000
-        ' Milliseconds and bytes, kept until m_bGetSF500Info reads the device's values.
+        ' Milliseconds and bytes, kept until GetSF500Info reads the device's values.
         m_lBIOTimeout = DEFAULT_MAX_ENROLL_TIMEOUT
         m_lMax_Template_Size = DEFAULT_MAX_FINGERPRINT_SIZE
         m_lMax_Template_Card = 2
@@ -291,43 +291,41 @@ Public Class SFReader
         Dim szMessage As String
 
         m_iBusy += 1
-        ' Each Case lists a literal and the constant of equal value; either alone matches the
-        ' same code.
         Select Case lEvent
-            Case 0, PT_GUIMSG_GOOD_IMAGE : szMessage = "Scanned good image"
-            Case 1, PT_GUIMSG_NO_FINGER : szMessage = "No finger detected"
-            Case 2, PT_GUIMSG_TOO_LIGHT : szMessage = "Finger image is too light"
-            Case 3, PT_GUIMSG_TOO_DRY : szMessage = "Finger is too dry"
-            Case 4, PT_GUIMSG_TOO_DARK : szMessage = "Finger image is too dark"
-            Case 5, PT_GUIMSG_TOO_HIGH : szMessage = "Finger is too high"
-            Case 6, PT_GUIMSG_TOO_LOW : szMessage = "Finger is too low"
-            Case 7, PT_GUIMSG_TOO_LEFT : szMessage = "Finger is too left"
-            Case 8, PT_GUIMSG_TOO_RIGHT : szMessage = "Finger is too right"
-            Case 9, PT_GUIMSG_TOO_SMALL : szMessage = "Finger image is too small"
-            Case 10, PT_GUIMSG_TOO_STRANGE : szMessage = "Finger image is too strange"
-            Case 11, PT_GUIMSG_BAD_QUALITY : szMessage = "Finger has bad quality"
-            Case 12, PT_GUIMSG_PUT_FINGER : szMessage = "Put finger"
-            Case 13, PT_GUIMSG_PUT_FINGER2 : szMessage = "Put finger 2nd time"
-            Case 14, PT_GUIMSG_PUT_FINGER3 : szMessage = "Put finger 3rd time"
-            Case 15, PT_GUIMSG_REMOVE_FINGER : szMessage = "Remove finger"
-            Case 16, PT_GUIMSG_CONSOLIDATION_FAIL : szMessage = "Consolidation failed"
-            Case 17, PT_GUIMSG_CONSOLIDATION_SUCCEED : szMessage = "Consolidation succeed"
-            Case 18, PT_GUIMSG_CLEAN_SENSOR : szMessage = "Clean the sensor"
-            Case 19, PT_GUIMSG_KEEP_FINGER : szMessage = "Keep finger on the sensor"
-            Case 20, PT_GUIMSG_START : szMessage = "Non specific GUI start"
-            Case 21, PT_GUIMSG_VERIFY_START : szMessage = "GUI start for verification"
-            Case 22, PT_GUIMSG_ENROLL_START : szMessage = "GUI start for enrollment"
-            Case 23, PT_GUIMSG_FINGER_DETECT_START : szMessage = "GUI start for finger detection"
-            Case 24, PT_GUIMSG_GUI_FINISH : szMessage = "GUI finished"
-            Case 25, PT_GUIMSG_GUI_FINISH_SUCCEED : szMessage = "GUI finished - bio success"
-            Case 26, PT_GUIMSG_GUI_FINISH_FAIL : szMessage = "GUI finished -bio failure"
-            Case 27, PT_GUIMSG_CALIB_START : szMessage = "GUI start for sensor calibration"
-            Case 28, PT_GUIMSG_TOO_FAST : szMessage = "Finger was swiped too fast"
-            Case 29, PT_GUIMSG_TOO_SKEWED : szMessage = "Finger was too skewed during swipe"
-            Case 30, PT_GUIMSG_TOO_SHORT : szMessage = "Finger swipe was too short"
-            Case 31, PT_GUIMSG_TOUCH_SENSOR : szMessage = "Touch sensor with finger"
-            Case 32, PT_GUIMSG_PROCESSING_IMAGE : szMessage = "Image processing started"
-            Case 33, PT_GUIMSG_SWIPE_IN_PROGRESS : szMessage = "Finger swipe is in progress"
+            Case PT_GUIMSG_GOOD_IMAGE : szMessage = "Scanned good image"
+            Case PT_GUIMSG_NO_FINGER : szMessage = "No finger detected"
+            Case PT_GUIMSG_TOO_LIGHT : szMessage = "Finger image is too light"
+            Case PT_GUIMSG_TOO_DRY : szMessage = "Finger is too dry"
+            Case PT_GUIMSG_TOO_DARK : szMessage = "Finger image is too dark"
+            Case PT_GUIMSG_TOO_HIGH : szMessage = "Finger is too high"
+            Case PT_GUIMSG_TOO_LOW : szMessage = "Finger is too low"
+            Case PT_GUIMSG_TOO_LEFT : szMessage = "Finger is too left"
+            Case PT_GUIMSG_TOO_RIGHT : szMessage = "Finger is too right"
+            Case PT_GUIMSG_TOO_SMALL : szMessage = "Finger image is too small"
+            Case PT_GUIMSG_TOO_STRANGE : szMessage = "Finger image is too strange"
+            Case PT_GUIMSG_BAD_QUALITY : szMessage = "Finger has bad quality"
+            Case PT_GUIMSG_PUT_FINGER : szMessage = "Put finger"
+            Case PT_GUIMSG_PUT_FINGER2 : szMessage = "Put finger 2nd time"
+            Case PT_GUIMSG_PUT_FINGER3 : szMessage = "Put finger 3rd time"
+            Case PT_GUIMSG_REMOVE_FINGER : szMessage = "Remove finger"
+            Case PT_GUIMSG_CONSOLIDATION_FAIL : szMessage = "Consolidation failed"
+            Case PT_GUIMSG_CONSOLIDATION_SUCCEED : szMessage = "Consolidation succeed"
+            Case PT_GUIMSG_CLEAN_SENSOR : szMessage = "Clean the sensor"
+            Case PT_GUIMSG_KEEP_FINGER : szMessage = "Keep finger on the sensor"
+            Case PT_GUIMSG_START : szMessage = "Non specific GUI start"
+            Case PT_GUIMSG_VERIFY_START : szMessage = "GUI start for verification"
+            Case PT_GUIMSG_ENROLL_START : szMessage = "GUI start for enrollment"
+            Case PT_GUIMSG_FINGER_DETECT_START : szMessage = "GUI start for finger detection"
+            Case PT_GUIMSG_GUI_FINISH : szMessage = "GUI finished"
+            Case PT_GUIMSG_GUI_FINISH_SUCCEED : szMessage = "GUI finished - bio success"
+            Case PT_GUIMSG_GUI_FINISH_FAIL : szMessage = "GUI finished -bio failure"
+            Case PT_GUIMSG_CALIB_START : szMessage = "GUI start for sensor calibration"
+            Case PT_GUIMSG_TOO_FAST : szMessage = "Finger was swiped too fast"
+            Case PT_GUIMSG_TOO_SKEWED : szMessage = "Finger was too skewed during swipe"
+            Case PT_GUIMSG_TOO_SHORT : szMessage = "Finger swipe was too short"
+            Case PT_GUIMSG_TOUCH_SENSOR : szMessage = "Touch sensor with finger"
+            Case PT_GUIMSG_PROCESSING_IMAGE : szMessage = "Image processing started"
+            Case PT_GUIMSG_SWIPE_IN_PROGRESS : szMessage = "Finger swipe is in progress"
             Case Else
                 szMessage = "No Message"
                 ' Unknown codes are raised as code 3 with No Message, so the original code
@@ -411,9 +409,7 @@ Public Class SFReader
         ' 16 are dropped.
         bParam(2) = CType(Int(dwFreq / 256) And 255, Byte)
         bParam(3) = CType(dwFreq And 255, Byte)
-        ' The command byte is the value of PT_GUIMSG_GUI_FINISH, 24 (&H18); the constant is
-        ' used only for its number.
-        bBuzzer = Me.Query(PT_GUIMSG_GUI_FINISH, bParam, -1, 0)
+        bBuzzer = Me.Query(&H18, bParam, -1, 0)
 
         Return bBuzzer
     End Function
@@ -447,9 +443,8 @@ Public Class SFReader
             Else
                 bEnroll = Me.GetRegister(&H800, iFSize)
                 If bEnroll Then
-                    ' Sizes of 20 or less (PT_GUIMSG_START used only for its value) or above
-                    ' MaxTemplateSize count as failure.
-                    If iFSize > PT_GUIMSG_START And iFSize <= m_lMax_Template_Size Then
+                    ' Sizes of 20 or less or above MaxTemplateSize count as failure.
+                    If iFSize > 20 And iFSize <= m_lMax_Template_Size Then
                         ' The buffer holds a 4-byte little-endian size, then the template.
                         ' Size 400 gives 404 bytes starting 90 01 00 00. VerifyFinger and
                         ' StoreFinger expect this layout.
@@ -504,8 +499,7 @@ Public Class SFReader
 
         bVerify = False
         Select Case bFingerBuffer.Length
-            ' PT_GUIMSG_START is used only for its value 20 as a lower bound.
-            Case PT_GUIMSG_START + 1 To m_lMax_Template_Size + 4
+            Case 21 To m_lMax_Template_Size + 4
                 Call Me.AutoMode(False)
                 bVerify = Me.SetRegister(&H800, bFingerBuffer, bFingerBuffer.Length, 0)
                 If bVerify Then
@@ -583,7 +577,7 @@ Public Class SFReader
         bRead = Me.Query(&HA4, bTemp, 2, 0)
         If bRead Then bRead = Me.GetRegister(&H800, iFSize)
         If bRead Then
-            If iFSize > PT_GUIMSG_START And iFSize <= m_lMax_Template_Size Then
+            If iFSize > 20 And iFSize <= m_lMax_Template_Size Then
                 ' Same layout as EnrollFinger: 4-byte size, then the template.
                 ReDim bFingerBuffer(iFSize - 1 + 4)
                 Array.Copy(BitConverter.GetBytes(iFSize), bFingerBuffer, 4)
@@ -607,7 +601,7 @@ Public Class SFReader
         m_bCancel = False
 
         Select Case bFingerBuffer.Length
-            Case PT_GUIMSG_START + 1 To m_lMax_Template_Size + 4
+            Case 21 To m_lMax_Template_Size + 4
                 Call Me.AutoMode(False)
                 bWrite = Me.SetRegister(&H800, bFingerBuffer, bFingerBuffer.Length, 0)
                 If bWrite Then bWrite = Me.Query(&HA3)
@@ -627,7 +621,7 @@ Public Class SFReader
         iLength = bUserData.Length
         ' Same 1 to 14 byte limit as FindFID; outside it nothing is sent and False is
         ' returned.
-        If iLength > 0 And iLength < PT_GUIMSG_REMOVE_FINGER Then
+        If iLength > 0 And iLength < 15 Then
             Call Me.AutoMode(False)
 
             With userData
@@ -683,14 +677,14 @@ Public Class SFReader
         ' Up to three tries, each with twice the BIO timeout (36000 ms for a BIO timeout of
         ' 18000). Stops on success or SF500Cancel.
         For i As Integer = 1 To 3
-            Dim iTimeout As Long, bTimeout() As Byte
+            Dim iTimeout As Long, bFID() As Byte
 
             iTimeout = GNetTimeout
             GNetTimeout = CType(m_lBIOTimeout * 2, Integer)
-            ReDim bTimeout(1)
-            Array.Copy(BitConverter.GetBytes(iFID), 0, bTimeout, 0, 2)
-            Array.Reverse(bTimeout)
-            bDelete = Me.Query(&HD1, bTimeout, -1, 0)
+            ReDim bFID(1)
+            Array.Copy(BitConverter.GetBytes(iFID), 0, bFID, 0, 2)
+            Array.Reverse(bFID)
+            bDelete = Me.Query(&HD1, bFID, -1, 0)
             GNetTimeout = iTimeout
 
             If bDelete Or m_bCancel Then Exit For
@@ -707,7 +701,7 @@ Public Class SFReader
         Dim iFID As Integer = -1
 
         If bLastUserData IsNot Nothing Then
-            iFID = Me.FindFID(CType(bLastFNO, Byte), bLastUserData, False)
+            iFID = Me.FindFID(CType(iLastFNO, Byte), bLastUserData, False)
         End If
         Return iFID
     End Function
@@ -721,9 +715,8 @@ Public Class SFReader
 
         iFID = -1
         iLength = bUserData.Length
-        ' User data must be 1 to 14 bytes; PT_GUIMSG_REMOVE_FINGER is used only for its value
-        ' 15. Otherwise nothing is sent and -1 is returned. A Nothing array throws.
-        If iLength > 0 And iLength < PT_GUIMSG_REMOVE_FINGER Then
+        ' User data must be 1 to 14 bytes. Otherwise nothing is sent and -1 is returned. A Nothing array throws.
+        If iLength > 0 And iLength < 15 Then
             Call Me.AutoMode(False)
 
             With tUserData
@@ -743,7 +736,7 @@ Public Class SFReader
                 End If
             End With
             If bLookup Then
-                bLastFNO = bFingerNO
+                iLastFNO = bFingerNO
                 ' The key is kept only after a successful lookup. The array is held by
                 ' reference, so later changes by the caller change what FindNextFID searches
                 ' for.
@@ -783,7 +776,7 @@ Public Class SFReader
     Private m_lMax_Template_Card As Long
     Private m_lMax_Template_Reader As Long
 
-    Private Function m_bGetSF500Info(Optional ByVal szVersion As String = "") As Boolean
+    Private Function GetSF500Info(Optional ByVal szVersion As String = "") As Boolean
         Dim bResult As Boolean
         Dim iInfo As New SF500_INFO
 
@@ -966,7 +959,7 @@ Public Class SFReader
 
     Public Function AutoScan(Optional ByRef iMType As MachineTypeConstants = MachineTypeConstants.Any, Optional ByRef iReadModal As ReaderModal = ReaderModal.Any, Optional ByVal szSetPort As String = "") As Boolean
         Dim bResult As Boolean
-        Dim i As Long, j As Long
+        Dim i As Integer, j As Integer
         Dim p As clsCommPort
         Dim szSetSetting() As String, szSetstring As String = ""
         Dim iTimeout As Long
@@ -1005,7 +998,7 @@ Public Class SFReader
                 End If
         End Select
         For i = 0 To 255
-            szIn = p.EnumCommPort(CInt(i))
+            szIn = p.EnumCommPort(i)
             ' An enumerated port is skipped only when it equals the whole list built so far.
             ' That holds only while the list has one entry, so with more entries a port
             ' already listed can be added and tried again.
@@ -1025,15 +1018,15 @@ Public Class SFReader
         GNetTimeout = 500
         For i = 0 To UBound(szP)
             For j = 0 To UBound(szSetSetting)
-                p.Settings = szSetSetting(CInt(j))
-                If checkPort(szP(CInt(i)), iMType, iReadModal) Then
-                    szPCommPort = szP(CInt(i))
+                p.Settings = szSetSetting(j)
+                If checkPort(szP(i), iMType, iReadModal) Then
+                    szPCommPort = szP(i)
                     ' checkPort has replaced Any with the detected type and model, so these
                     ' values and the port saved below belong to the actual device.
                     m_iMachineType = iMType
                     m_iMachineModal = iReadModal
-                    m_szBaudrate = szSetSetting(CInt(j))
-                    bResult = m_bGetSF500Info()
+                    m_szBaudrate = szSetSetting(j)
+                    bResult = GetSF500Info()
                     If bResult Then
                         Exit For
                     End If
@@ -1219,14 +1212,13 @@ Public Class SFReader
                 Return m_bUserData
             End Get
             Set(ByVal value As Byte())
-                ' Cuts data to 14 bytes (PT_GUIMSG_PUT_FINGER3 used only for its value) and
-                ' shrinks the array to the given length. An empty array gives an empty store.
+                ' Cuts data to 14 bytes and shrinks the array to the given length. An empty array gives an empty store.
                 ' bLength is not updated here.
                 Dim iLength As Integer
 
                 m_bUserData = Nothing
                 iLength = value.Length
-                If iLength > PT_GUIMSG_PUT_FINGER3 Then iLength = PT_GUIMSG_PUT_FINGER3
+                If iLength > 14 Then iLength = 14
                 ReDim m_bUserData(iLength - 1)
                 Array.Copy(value, 0, m_bUserData, 0, iLength)
             End Set
