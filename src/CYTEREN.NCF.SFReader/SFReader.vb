@@ -14,7 +14,7 @@ Public Class SFReader
     ''' <summary>
     ''' Last successful FindFID key, reused by FindNextFID.
     ''' </summary>
-    Private iLastFNO As Integer
+    Private bLastFNO As Integer
     Private bLastUserData As Byte()
 
 #Region " Internal constant variables "
@@ -155,7 +155,7 @@ Public Class SFReader
 
         Me.setCommPort(m_oCommPort)
         GNetTimeout = 5000
-        ' Milliseconds and bytes, kept until GetSF500Info reads the device's values.
+        ' Milliseconds and bytes, kept until m_bGetSF500Info reads the device's values.
         m_lBIOTimeout = DEFAULT_MAX_ENROLL_TIMEOUT
         m_lMax_Template_Size = DEFAULT_MAX_FINGERPRINT_SIZE
         m_lMax_Template_Card = 2
@@ -701,7 +701,7 @@ Public Class SFReader
         Dim iFID As Integer = -1
 
         If bLastUserData IsNot Nothing Then
-            iFID = Me.FindFID(CType(iLastFNO, Byte), bLastUserData, False)
+            iFID = Me.FindFID(CType(bLastFNO, Byte), bLastUserData, False)
         End If
         Return iFID
     End Function
@@ -736,7 +736,7 @@ Public Class SFReader
                 End If
             End With
             If bLookup Then
-                iLastFNO = bFingerNO
+                bLastFNO = bFingerNO
                 ' The key is kept only after a successful lookup. The array is held by
                 ' reference, so later changes by the caller change what FindNextFID searches
                 ' for.
@@ -776,7 +776,7 @@ Public Class SFReader
     Private m_lMax_Template_Card As Long
     Private m_lMax_Template_Reader As Long
 
-    Private Function GetSF500Info(Optional ByVal szVersion As String = "") As Boolean
+    Private Function m_bGetSF500Info(Optional ByVal szVersion As String = "") As Boolean
         Dim bResult As Boolean
         Dim iInfo As New SF500_INFO
 
@@ -1026,7 +1026,7 @@ Public Class SFReader
                     m_iMachineType = iMType
                     m_iMachineModal = iReadModal
                     m_szBaudrate = szSetSetting(j)
-                    bResult = GetSF500Info()
+                    bResult = m_bGetSF500Info()
                     If bResult Then
                         Exit For
                     End If

@@ -201,16 +201,16 @@ Public Class SFReader
     End Function
 
     Public Overloads Function Polling(ByRef bState As Byte, ByRef bProtocolSize As Byte, ByRef bBufferCount As Byte, Optional ByVal iAddr As Integer = 0) As Boolean
-        Dim i() As Byte = Nothing
-        Dim bRet As Boolean = Polling(i, iAddr)
+        Dim bReplyData() As Byte = Nothing
+        Dim bRet As Boolean = Polling(bReplyData, iAddr)
         If bRet Then
             bRet = False
-            If Not (i Is Nothing) Then
+            If Not (bReplyData Is Nothing) Then
                 ' Fewer than 3 bytes returns False and leaves the outputs untouched.
-                If i.Length >= 3 Then
-                    bState = i(0)
-                    bProtocolSize = i(1)
-                    bBufferCount = i(2)
+                If bReplyData.Length >= 3 Then
+                    bState = bReplyData(0)
+                    bProtocolSize = bReplyData(1)
+                    bBufferCount = bReplyData(2)
                     bRet = True
                 End If
             End If
@@ -227,7 +227,7 @@ Public Class SFReader
         ' Bits above 16 are dropped.
         btmp(2) = Int(dwFreq / &H100) And &HFF
         btmp(3) = dwFreq And &HFF
-        Buzzer = Query(PT_GUIMSG_GUI_FINISH, btmp)
+        Buzzer = Query(&H18, btmp)
     End Function
 
     Public Sub setLEDBuzzer(ByVal bLedCode As SFLEDBuzzer)
@@ -287,7 +287,7 @@ Public Class SFReader
             ' The relay code becomes seconds. For example, SF_RELAY_ON_10_SEC (&H32) gives (2)
             ' * 5 = 10, and SF_RELAY_OFF gives 0.
             b(1) = (bOpenTime - &H30) * 5
-            Return Query(PT_GUIMSG_CONSOLIDATION_SUCCEED, b)
+            Return Query(&H11, b)
         Else
             Dim b(3) As Byte
             b(0) = 2
@@ -333,10 +333,10 @@ Public Class SFReader
         Dim iTmp As Integer
         m_iBusy += 1
         m_bCancel = False
-        Dim oTmp As Boolean
-        oTmp = AutoMode(False)
+        Dim bRet As Boolean
+        bRet = AutoMode(False)
 
-        If oTmp Then
+        If bRet Then
             Dim iTimeout As Long
             iTimeout = GNetTimeout
             ' Biometric commands wait for a finger, so the serial timeout is raised to the
@@ -347,15 +347,15 @@ Public Class SFReader
             ' Parameter 0 stores the new template on the reader, and the reply carries its
             ' FID. Parameter 1 leaves the template in the buffer register, where it is read
             ' back below.
-            oTmp = Query(&HA0, CByte(IIf(bStoreTemp, 0, 1)))
+            bRet = Query(&HA0, CByte(IIf(bStoreTemp, 0, 1)))
             GNetTimeout = iTimeout
         End If
-        If oTmp Then
+        If bRet Then
             If bStoreTemp Then
                 GetReplyValue(iFID)
             Else
-                oTmp = GetRegister(FP_START_REGISTER_ADDRESS, iTmp)
-                If oTmp Then
+                bRet = GetRegister(FP_START_REGISTER_ADDRESS, iTmp)
+                If bRet Then
                     If iTmp > 20 And iTmp <= m_lMax_Template_Size Then
                         ' The buffer holds a 4-byte length prefix in BitConverter byte order,
                         ' then the template. For example, iTmp = 400 gives a 404-byte array
@@ -363,9 +363,9 @@ Public Class SFReader
                         ' MaxTemplateSize, are rejected.
                         ReDim bFingerBuffer(iTmp - 1 + 4)
                         Array.Copy(BitConverter.GetBytes(iTmp), bFingerBuffer, 4)
-                        oTmp = GetRegister(FP_BUFFER_REGISTER_ADDRESS, bFingerBuffer, iTmp, 4)
+                        bRet = GetRegister(FP_BUFFER_REGISTER_ADDRESS, bFingerBuffer, iTmp, 4)
                     Else
-                        oTmp = False
+                        bRet = False
                     End If
                 End If
                 ' A template handed back to the caller is not stored on the reader, so no FID
@@ -374,7 +374,7 @@ Public Class SFReader
             End If
         End If
         m_iBusy -= 1
-        EnrollFinger = oTmp
+        EnrollFinger = bRet
     End Function
 
     Public Function VerifyFinger(ByVal iFID As Integer) As Boolean
@@ -629,12 +629,12 @@ Public Class SFReader
                 bRet = Query(SmaFingerQuery.SF_COMMAND_GET_SET_USER, .Datas)
             End With
             If bRet Then
-                Dim iTmp() As Byte
-                ReDim iTmp(GetReplyValueSize() - 1)
-                If GetReplyValue(iTmp) Then
+                Dim bTmp() As Byte
+                ReDim bTmp(GetReplyValueSize() - 1)
+                If GetReplyValue(bTmp) Then
                     ' Reply bytes are read as one big-endian hex number. For example, {&H00,
                     ' &H2A} gives "002A", which is 42.
-                    iUserIndex = Val("&H" & Replace(BitConverter.ToString(iTmp), "-", ""))
+                    iUserIndex = Val("&H" & Replace(BitConverter.ToString(bTmp), "-", ""))
                 End If
             End If
             GNetTimeout = iTimeout
@@ -697,15 +697,15 @@ Public Class SFReader
                 For i = 1 To 3
                     bRet = Query(SmaFingerQuery.SF_COMMAND_GET_USER_INDEX, .Datas)
                     If bRet Then
-                        Dim oTmp As Byte() = Nothing
-                        GetReplyValue(oTmp)
-                        If oTmp.Length = 4 Then
+                        Dim bTmp As Byte() = Nothing
+                        GetReplyValue(bTmp)
+                        If bTmp.Length = 4 Then
                             ' A 4-byte reply holds the user index in bytes 0-1 and the
                             ' fingerprint count in bytes 2-3, both high byte first. For
                             ' example, {0, 5, 0, 2} gives index 5 and count 2. Other lengths
                             ' return -1.
-                            iTmp = Val("&H" & Replace(BitConverter.ToString(oTmp, 0, 2), "-", ""))
-                            iFPCount = Val("&H" & Replace(BitConverter.ToString(oTmp, 2, 2), "-", ""))
+                            iTmp = Val("&H" & Replace(BitConverter.ToString(bTmp, 0, 2), "-", ""))
+                            iFPCount = Val("&H" & Replace(BitConverter.ToString(bTmp, 2, 2), "-", ""))
                         Else
                             bRet = False
                         End If
@@ -738,9 +738,9 @@ Public Class SFReader
             For i = 1 To 3
                 bRet = Query(SmaFingerQuery.SF_COMMAND_GET_USER_COUNT)
                 If bRet Then
-                    Dim oTmp() As Byte = Nothing
-                    GetReplyValue(oTmp)
-                    iTmp = Val("&H" & Replace(BitConverter.ToString(oTmp), "-", ""))
+                    Dim bTmp() As Byte = Nothing
+                    GetReplyValue(bTmp)
+                    iTmp = Val("&H" & Replace(BitConverter.ToString(bTmp), "-", ""))
                     Exit For
                 Else
                     Threading.Thread.Sleep(50)
@@ -1096,7 +1096,7 @@ Public Class SFReader
                         ' Reported timeouts under 3000 are replaced by 50000. A 1000 ms margin
                         ' is then added. For example, 20000 becomes 21000, and 0 becomes
                         ' 51000.
-                        If x.iBIO_Timeout < 3000 Then x.iBIO_Timeout = 50000
+                        If x.iBIO_Timeout < 3000 Then x.iBIO_Timeout = DEFAULT_MAX_ENROLL_TIMEOUT
                         m_lBIOTimeout = x.iBIO_Timeout + 1000
 
 
@@ -1432,36 +1432,36 @@ Public Class SFReader
     ''' Returns -1 when that reply carries no buffer package.
     ''' </summary>
     Public Function GetReplyAddress(ByVal index As Integer) As Integer
-        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
+        Dim oPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_cPkg = GetReplyPackage(index)
+        oPkg = GetReplyPackage(index)
 
-        If Not (m_cPkg Is Nothing) Then
-            Return m_cPkg.Address()
+        If Not (oPkg Is Nothing) Then
+            Return oPkg.Address()
         Else
             Return -1
         End If
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As Byte) As Boolean
-        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
+        Dim oPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_cPkg = GetReplyPackage(index)
+        oPkg = GetReplyPackage(index)
 
-        If Not (m_cPkg Is Nothing) Then
-            Return m_cPkg.getData(Value)
+        If Not (oPkg Is Nothing) Then
+            Return oPkg.getData(Value)
         Else
             Return False
         End If
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
-        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
+        Dim oPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_cPkg = GetReplyPackage(index)
+        oPkg = GetReplyPackage(index)
 
-        If Not (m_cPkg Is Nothing) Then
-            Return m_cPkg.getData(Value)
+        If Not (oPkg Is Nothing) Then
+            Return oPkg.getData(Value)
         Else
             Return False
         End If
@@ -1469,36 +1469,36 @@ Public Class SFReader
 
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As Short) As Boolean
-        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
+        Dim oPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_cPkg = GetReplyPackage(index)
-        If Not (m_cPkg Is Nothing) Then
-            Return m_cPkg.getData(Value, True)
+        oPkg = GetReplyPackage(index)
+        If Not (oPkg Is Nothing) Then
+            Return oPkg.getData(Value, True)
         Else
             Return False
         End If
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As Integer) As Boolean
-        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
+        Dim oPkg As CYTEREN.NCF.GNetPlusPackage
 
-        m_cPkg = GetReplyPackage(index)
+        oPkg = GetReplyPackage(index)
 
-        If Not (m_cPkg Is Nothing) Then
-            Return m_cPkg.getData(Value, True)
+        If Not (oPkg Is Nothing) Then
+            Return oPkg.getData(Value, True)
         Else
             Return False
         End If
     End Function
 
     Public Overloads Function GetReplyValues(ByVal index As Integer, ByRef Value As String) As Boolean
-        Dim m_cPkg As CYTEREN.NCF.GNetPlusPackage
+        Dim oPkg As CYTEREN.NCF.GNetPlusPackage
 
 
-        m_cPkg = GetReplyPackage(index)
+        oPkg = GetReplyPackage(index)
 
-        If Not (m_cPkg Is Nothing) Then
-            Return m_cPkg.getData(Value)
+        If Not (oPkg Is Nothing) Then
+            Return oPkg.getData(Value)
         Else
             Return False
         End If
@@ -1591,14 +1591,14 @@ Public Class SFReader
     ''' byte first.
     ''' </summary>
     Private Sub SFReader_OnEvent(ByVal szEvent As String) Handles MyBase.OnGNetEvent
-        Dim e As Integer
+        Dim iCode As Integer
         Dim szMsg As String
         For Each b As Byte In m_oEncode.GetBytes(szEvent)
-            e = e * 256 + b
+            iCode = iCode * 256 + b
         Next
         ' Counted as busy while OnMessage handlers run.
         m_iBusy += 1
-        Select Case e
+        Select Case iCode
             Case PT_GUIMSG_GOOD_IMAGE
                 szMsg = "Scanned good image"
             Case PT_GUIMSG_NO_FINGER
@@ -1671,9 +1671,9 @@ Public Class SFReader
                 szMsg = "No Message"
                 ' Codes not listed are reported as 3 with "No Message", so the received code
                 ' is not passed on.
-                e = &H3
+                iCode = &H3
         End Select
-        RaiseEvent OnMessage(e, szMsg)
+        RaiseEvent OnMessage(iCode, szMsg)
         m_iBusy -= 1
     End Sub
     Private Sub SFReader_OnMonitor(ByRef oSender As CYTEREN.IO.ISerialPort,
@@ -1786,11 +1786,11 @@ Public Class SFReader
             Get
                 ' Length is the stored data length + 2, taken from the array rather than from
                 ' bLength. A new object gives 16 bytes because the default array holds 14.
-                Dim i(m_bUserData.Length + 1) As Byte
-                i(0) = bFingerNO
-                i(1) = bLength
-                Array.Copy(m_bUserData, 0, i, 2, m_bUserData.Length)
-                Return i
+                Dim bTmp(m_bUserData.Length + 1) As Byte
+                bTmp(0) = bFingerNO
+                bTmp(1) = bLength
+                Array.Copy(m_bUserData, 0, bTmp, 2, m_bUserData.Length)
+                Return bTmp
             End Get
             Set(ByVal Value() As Byte)
                 Dim i As Integer
@@ -1818,14 +1818,14 @@ Public Class SFReader
             Get
                 Dim btmp() As Byte
                 btmp = tUserData.Datas
-                Dim i(btmp.Length + 1) As Byte
+                Dim bRes(btmp.Length + 1) As Byte
                 ' Layout: FID as two bytes, high byte first, then SF500_USERDATA.Datas. With 8
                 ' data bytes the record is 2 + 2 + 8 = 12 bytes, which is the iLen + 4 that
                 ' SetUserData sends.
-                Array.Copy(BitConverter.GetBytes(iFID), 0, i, 0, 2)
-                Array.Reverse(i, 0, 2)
-                Array.Copy(tUserData.Datas, 0, i, 2, btmp.Length)
-                Return i
+                Array.Copy(BitConverter.GetBytes(iFID), 0, bRes, 0, 2)
+                Array.Reverse(bRes, 0, 2)
+                Array.Copy(tUserData.Datas, 0, bRes, 2, btmp.Length)
+                Return bRes
             End Get
             Set(ByVal Value() As Byte)
                 Dim bTmp(3) As Byte
@@ -1858,16 +1858,16 @@ Public Class SFReader
                 ' gives an unsigned 16-bit value in BitConverter byte order. For example,
                 ' {&H50, &HC3} gives 50000. A reply that is not exactly 8 bytes leaves every
                 ' field at 0.
-                Dim bttmp(4) As Byte
+                Dim bTmp(4) As Byte
                 If Value.Length = 8 Then
-                    Array.Copy(Value, 0, bttmp, 0, 2)
-                    iBIO_Timeout = BitConverter.ToInt32(bttmp, 0)
-                    Array.Copy(Value, 2, bttmp, 0, 2)
-                    iMax_Template_Size = BitConverter.ToInt32(bttmp, 0)
-                    Array.Copy(Value, 4, bttmp, 0, 2)
-                    iMax_Template_Card = BitConverter.ToInt32(bttmp, 0)
-                    Array.Copy(Value, 6, bttmp, 0, 2)
-                    iMax_Template_Reader = BitConverter.ToInt32(bttmp, 0)
+                    Array.Copy(Value, 0, bTmp, 0, 2)
+                    iBIO_Timeout = BitConverter.ToInt32(bTmp, 0)
+                    Array.Copy(Value, 2, bTmp, 0, 2)
+                    iMax_Template_Size = BitConverter.ToInt32(bTmp, 0)
+                    Array.Copy(Value, 4, bTmp, 0, 2)
+                    iMax_Template_Card = BitConverter.ToInt32(bTmp, 0)
+                    Array.Copy(Value, 6, bTmp, 0, 2)
+                    iMax_Template_Reader = BitConverter.ToInt32(bTmp, 0)
                 End If
             End Set
         End Property
