@@ -3,7 +3,7 @@
 ' The card holds 16 sectors of 4 blocks; a blank card has the factory keys (FFFFFFFFFFFF) and the
 ' transport access bits. Every login is checked against the trailer's keys, every read and write
 ' against the trailer's access bits, and a trailer write changes keys and bits.
-' The commands are those written at the top of 005's MifareReader class.
+' The commands are those written at the top of the MifareReader class (src/CYTEREN.NCF.Mifare).
 '
 ' Usage: MifareReaderStandIn --port N [--card FILE] [--uid 1A2B3C4D]
 '   --card keeps the card's 1024 bytes in FILE between runs (a blank card when FILE is missing).

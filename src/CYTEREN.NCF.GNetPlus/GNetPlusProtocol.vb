@@ -387,21 +387,19 @@ Public Class GNetPlusProtocol
                     m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_USERCANCEL
                 ElseIf (m_tGNetPlus.bReceived = True) Then
                     If m_tGNetPlus.bCheckSum Then
-                        Dim i1 As Integer
-                        Dim i2 As Integer
+                        Dim iErrorCode As Integer
                         ' The active address follows whichever device answered. SetSlaveAddr
                         ' checks success by comparing against it, and later queries go to this
                         ' address.
                         m_bCurAddr = m_tGNetPlus.Address
-                        i1 = m_tGNetPlus.DataLength
                         ' Replies with function &H6 or &H1B are success. &H15 carries the device's
                         ' error code as its data, which becomes the last error. Any other function
                         ' is recorded as UNKNOWN.
                         If (m_tGNetPlus.QueryFunc = &H6) Or (m_tGNetPlus.QueryFunc = &H1B) Then
                             bResult = True
                         ElseIf m_tGNetPlus.QueryFunc = &H15 Then
-                            m_tGNetPlus.getData(i2, True)
-                            m_iGNetErrorCode = CType(i2, GNetErrorConstants)
+                            m_tGNetPlus.getData(iErrorCode, True)
+                            m_iGNetErrorCode = CType(iErrorCode, GNetErrorConstants)
                         Else
                             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
                         End If
@@ -767,7 +765,7 @@ Public Class GNetPlusProtocol
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value() As Byte, Optional ByVal iRegLen As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
         Dim bcmd(2) As Byte
         Dim bResult As Boolean = False
-        Dim i As Integer, i1 As Integer, i2 As Integer
+        Dim i As Integer, iChunkAddr As Integer, iChunkLen As Integer
         Dim oPkg As New GNetPlusPackage
         '初始值指定
         If (iRegLen = -1) And (Value IsNot Nothing) Then
@@ -783,21 +781,21 @@ Public Class GNetPlusProtocol
         'Start to read
         For i = 0 To iRegLen - 1 Step m_iGNetPlusBufferSize 'start LSB
             '一個packet一個packet來讀.
-            i2 = iRegLen - i
-            If i2 > m_iGNetPlusBufferSize Then
-                i2 = m_iGNetPlusBufferSize
+            iChunkLen = iRegLen - i
+            If iChunkLen > m_iGNetPlusBufferSize Then
+                iChunkLen = m_iGNetPlusBufferSize
             End If
             ' For example, 300 bytes with buffer 128 makes three queries: 128 bytes at iAddr, 128
             ' at iAddr+128, and 44 at iAddr+256.
-            i1 = iAddr + i
+            iChunkAddr = iAddr + i
             ' Only the low 16 bits of the address are sent, high byte first.
-            bcmd(0) = CByte((i1 >> 8) And &HFF) 'MSB first
-            bcmd(1) = CByte(i1 And &HFF)
-            bcmd(2) = CByte(i2 And &HFF)
+            bcmd(0) = CByte((iChunkAddr >> 8) And &HFF) 'MSB first
+            bcmd(1) = CByte(iChunkAddr And &HFF)
+            bcmd(2) = CByte(iChunkLen And &HFF)
             If Query(&H9, bcmd) Then
                 ' Each chunk lands at offset i of the scratch package. Value is written only after
                 ' every chunk succeeds, so any failure leaves it unchanged.
-                If m_bCheckLostByte(m_tGNetPlus.getData(oPkg.Buffer, i, i2)) Then
+                If m_bCheckLostByte(m_tGNetPlus.getData(oPkg.Buffer, i, iChunkLen)) Then
                 Else
                     bResult = False
                     Exit For
@@ -840,7 +838,7 @@ Public Class GNetPlusProtocol
     Public Function SetRegister(ByVal iAddr As Integer, ByRef Value() As Byte, Optional ByVal iRegLen As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
         Dim bcmd(1) As Byte
         Dim bResult As Boolean = False
-        Dim i As Integer, i1 As Integer, i2 As Integer, i3 As Integer
+        Dim i As Integer, iChunkAddr As Integer, iChunkStart As Integer, iChunkLen As Integer
         Dim oPkg As New GNetPlusPackage
         '初始值指定
         If (iRegLen = -1) And (Value IsNot Nothing) Then
@@ -854,24 +852,24 @@ Public Class GNetPlusProtocol
             'Start to write
             For i = 0 To iRegLen - 1 Step m_iGNetPlusBufferSize - 2 'start LSB
                 '一個packet一個packet來寫.
-                i3 = iRegLen - i
+                iChunkLen = iRegLen - i
                 ' Two bytes of every packet hold the address. For example, 300 bytes with buffer
                 ' 128 go as 126, 126 and 48 at iAddr, iAddr+126 and iAddr+252.
-                If i3 > (m_iGNetPlusBufferSize - 2) Then
-                    i3 = (m_iGNetPlusBufferSize - 2)
+                If iChunkLen > (m_iGNetPlusBufferSize - 2) Then
+                    iChunkLen = (m_iGNetPlusBufferSize - 2)
                 End If
-                i1 = iAddr + i
+                iChunkAddr = iAddr + i
                 ' An empty scratch package ends the write with False.
                 If oPkg.GetSize = 0 Then
                     bResult = False
                     Exit For
                 End If
-                i2 = oPkg.LBound
-                ' The two bytes at LBound take this chunk's address. Query then sends them plus i3
+                iChunkStart = oPkg.LBound
+                ' The two bytes at LBound take this chunk's address. Query then sends them plus iChunkLen
                 ' data bytes as one slice of the same buffer.
-                oPkg.Buffer(i2) = CByte((i1 >> 8) And &HFF) 'MSB first
-                oPkg.Buffer(i2 + 1) = CByte(i1 And &HFF)
-                bResult = Query(&HA, oPkg.Buffer, i3 + 2, i2)
+                oPkg.Buffer(iChunkStart) = CByte((iChunkAddr >> 8) And &HFF) 'MSB first
+                oPkg.Buffer(iChunkStart + 1) = CByte(iChunkAddr And &HFF)
+                bResult = Query(&HA, oPkg.Buffer, iChunkLen + 2, iChunkStart)
                 If Not bResult Then
                     Exit For
                 End If

@@ -213,11 +213,11 @@ Public Class MAD
 
     Public Function madEnumAID(Optional ByRef iFreeCount As Integer = 0) As String()
         Dim nIdx As Integer
-        Dim sReuslt As String
+        Dim sResult As String
         Dim sValue As String
-        Dim IsResult() As String = Nothing
+        Dim sResults() As String = Nothing
 
-        sReuslt = ""
+        sResult = ""
         If Not m_szAIDs Is Nothing Then
             iFreeCount = 0
             For nIdx = 0 To m_szAIDs.Length - 1
@@ -227,18 +227,18 @@ Public Class MAD
                     iFreeCount = iFreeCount + 1
                     Continue For
                 End If
-                If InStr(sReuslt, m_szAIDs(nIdx)) = 0 Then
-                    If sReuslt <> "" Then sReuslt += ","
-                    sReuslt += m_szAIDs(nIdx)
+                If InStr(sResult, m_szAIDs(nIdx)) = 0 Then
+                    If sResult <> "" Then sResult += ","
+                    sResult += m_szAIDs(nIdx)
                 End If
             Next nIdx
-            If sReuslt <> "" Then
-                IsResult = sReuslt.Split(CType(",", Char))
+            If sResult <> "" Then
+                sResults = sResult.Split(CType(",", Char))
             Else
-                ReDim IsResult(-1)
+                ReDim sResults(-1)
             End If
         End If
-        Return IsResult
+        Return sResults
     End Function
 
     Dim m_nLastSectorNum As Integer
@@ -311,10 +311,10 @@ Public Class MAD
         Optional ByVal offset As Integer = 0, _
         Optional ByVal size As Integer = 0) As Boolean
         Dim currentSector, i As Integer
-        Dim result3() As Byte
+        Dim bytJoined() As Byte
         Dim SectorTrailerBlk As Integer
         Dim Hasnext As Boolean
-        Dim f_Error As Boolean
+        Dim bHasRead As Boolean
         Dim ActualSize As Integer
         Hasnext = False
         Dim sectorData() As Byte
@@ -325,17 +325,16 @@ Public Class MAD
         End If
         currentSector = madGetNextSectorNum(szAID, True, False, True)
         Do Until currentSector = -1
-            sectorData = CType(Me.m_oCard.getSectorBlock(currentSector, 0, 0, f_Error), Byte())
-            If Not f_Error Then
+            sectorData = Me.m_oCard.getSectorBlock(currentSector, 0, 0, bHasRead)
+            If Not bHasRead Then
                 'Not enought data to read the sector
                 Me.m_oCard.getSectorSize(currentSector, SectorTrailerBlk, 0)
                 For i = 0 To (SectorTrailerBlk - 2)
-                    Dim mad As MifareReader = Me.m_oReader
-                    mad.mfReadEx(CType(currentSector, Byte), CType(i, Byte), Nothing, -1, 0)
+                    Me.m_oReader.mfReadEx(CType(currentSector, Byte), CType(i, Byte), Nothing, -1, 0)
                 Next
-                sectorData = CType(Me.m_oCard.getSectorBlock(currentSector, 0, 0, f_Error), Byte())
+                sectorData = Me.m_oCard.getSectorBlock(currentSector, 0, 0, bHasRead)
             End If
-            If f_Error Then
+            If bHasRead Then
                 If offset < sectorData.Length Then
                     If Data Is Nothing Then
                         ReDim Data(sectorData.Length - offset - 1)
@@ -366,19 +365,19 @@ Public Class MAD
                             End If
                             offset = 0
                         Else
-                            ReDim result3(Data.Length + sectorData.Length - 1)
+                            ReDim bytJoined(Data.Length + sectorData.Length - 1)
                             Array.Copy(sourceArray:=Data, _
                                    sourceIndex:=0, _
-                                   destinationArray:=result3, _
+                                   destinationArray:=bytJoined, _
                                    destinationIndex:=0, _
                                    length:=Data.Length)
                             Array.Copy(sourceArray:=sectorData, _
                                        sourceIndex:=offset, _
-                                       destinationArray:=result3, _
+                                       destinationArray:=bytJoined, _
                                        destinationIndex:=Data.Length, _
                                        length:=sectorData.Length)
                             offset = 0
-                            Data = result3
+                            Data = bytJoined
                         End If
                     End If
                     Hasnext = True
@@ -402,11 +401,11 @@ Public Class MAD
                                Optional ByVal offset As Integer = 0, _
                                Optional ByVal size As Integer = 0, _
                                Optional ByVal preserve As Boolean = False) As Boolean
-        Dim asResult As Boolean = False
+        Dim bResult As Boolean = False
         Dim dataResult() As Byte
         Dim dataBuffer() As Byte
-        Dim skip, trailerBlk As Integer
-        Dim currentSector, length, totalSize, sectorSize, SectorCount As Integer
+        Dim nBlock, trailerBlk As Integer
+        Dim currentSector, length, totalSize, blockSize, nWritten As Integer
         dataBuffer = Nothing
         dataResult = Nothing
         If bytData IsNot Nothing AndAlso bytData.Length >= size Then
@@ -430,67 +429,67 @@ Public Class MAD
                                                    isFirst:=True, _
                                                    isEndToBegin:=False, _
                                                    isContinue:=True)
-                SectorCount = 0
+                nWritten = 0
                 Do Until currentSector = -1
                     'Get the sector size
-                    Me.m_oCard.getSectorSize(currentSector, trailerBlk, sectorSize)
+                    Me.m_oCard.getSectorSize(currentSector, trailerBlk, blockSize)
                     'Go with the block increments
-                    For skip = 0 To (trailerBlk - 2)
+                    For nBlock = 0 To (trailerBlk - 2)
                         'First check if this block needs to be modifed
                         'If not exceed the offset
-                        If offset < sectorSize Then
+                        If offset < blockSize Then
                             'If failed avoid restore the data
-                            If Not Me.m_oReader.mfReadEx(CType(currentSector, Byte), CType(skip, Byte), dataResult, -1, 0) Then
+                            If Not Me.m_oReader.mfReadEx(CType(currentSector, Byte), CType(nBlock, Byte), dataResult, -1, 0) Then
                                 'clear
-                                dataResult = New Byte(sectorSize - 1) {}
+                                dataResult = New Byte(blockSize - 1) {}
                             End If
                             'Check if the block is full
-                            If sectorSize < size - SectorCount + offset Then
+                            If blockSize < size - nWritten + offset Then
                                 Array.Copy(sourceArray:=bytData, _
-                                   sourceIndex:=SectorCount, _
+                                   sourceIndex:=nWritten, _
                                    destinationArray:=dataResult, _
                                    destinationIndex:=offset, _
-                                   length:=sectorSize - offset)
-                                asResult = CType(Me.m_oReader.mfWriteEx(CType(currentSector, Byte), _
-                                                                        CType(skip, Byte), _
-                                                                        dataResult, -1, 0), Boolean)
-                                If Not asResult Then
+                                   length:=blockSize - offset)
+                                bResult = Me.m_oReader.mfWriteEx(CType(currentSector, Byte), _
+                                                                        CType(nBlock, Byte), _
+                                                                        dataResult, -1, 0)
+                                If Not bResult Then
                                     Exit Do
                                 End If
-                                SectorCount = SectorCount + sectorSize - offset
+                                nWritten = nWritten + blockSize - offset
                                 offset = 0
                             Else
                                 'Fill up the block
-                                length = size - SectorCount
+                                length = size - nWritten
                                 Array.Copy(sourceArray:=bytData, _
-                                   sourceIndex:=SectorCount, _
+                                   sourceIndex:=nWritten, _
                                             destinationArray:=dataResult, _
                                             destinationIndex:=offset, _
                                             length:=length)
                                 If Not preserve Then
                                     'Fill up with zeros
-                                    dataBuffer = New Byte(sectorSize - 1) {}
+                                    dataBuffer = New Byte(blockSize - 1) {}
                                     Array.Copy(sourceArray:=dataBuffer, _
                                            sourceIndex:=0, _
                                            destinationArray:=dataResult, _
                                            destinationIndex:=offset + length, _
-                                                length:=sectorSize - length - offset)
+                                                length:=blockSize - length - offset)
                                 End If
 
 
-                                asResult = CType(Me.m_oReader.mfWriteEx(CType(currentSector, Byte), _
-                                                                        CType(skip, Byte), _
-                                                                        dataResult, -1, 0), Boolean)
-                                If Not asResult Then
+                                bResult = Me.m_oReader.mfWriteEx(CType(currentSector, Byte), _
+                                                                        CType(nBlock, Byte), _
+                                                                        dataResult, -1, 0)
+                                If Not bResult Then
                                     Exit Do
                                 End If
-                                SectorCount = SectorCount + length
+                                nWritten = nWritten + length
                                 offset = 0
                             End If
                         Else
-                            offset = offset - sectorSize
+                            offset = offset - blockSize
                         End If
-                        RaiseEvent OnMessages(MessageType.MsgProgress, "SetData", CType((SectorCount / size) * 100, Integer))
+                        RaiseEvent OnMessages(MessageType.MsgProgress, "SetData", CType((nWritten / size) * 100, Integer))
                     Next
                     currentSector = Me.madGetNextSectorNum(searchAID:=szAID, _
                                        isFirst:=False, _
@@ -499,7 +498,7 @@ Public Class MAD
                 Loop
             End If
         End If
-        Return asResult
+        Return bResult
     End Function
 
     Public Function madGetACSIIData(ByVal szAID As String, _
@@ -508,16 +507,15 @@ Public Class MAD
                                     Optional ByVal length As Integer = 0, _
                                     Optional ByRef dataSize As Integer = 0, _
                                     Optional ByRef dataName() As MAD.ASCII_DATA_TYPE = Nothing) As Boolean
-        Dim asResult As Boolean = False
+        Dim bResult As Boolean = False
         Dim blockResult As Boolean
         Dim String_Buff() As Byte
         Dim Array_Buff() As Byte
         Dim collectionData As New ArrayList
         Dim collectionDataName As New ArrayList
-        Dim blockSize, skip, sectorSize, SectorCount, currentSector, Data_Byte, Data_Index As Integer
+        Dim nByte, nBlock, blockCount, currentSector, Data_Byte, Data_Index As Integer
         Dim nAsciiEncoding As New ASCIIEncoding
         Dim headerData As ASCII_DATA_TYPE
-        SectorCount = 0
         Data_Byte = 0
         Data_Index = 0
         String_Buff = Nothing
@@ -526,23 +524,23 @@ Public Class MAD
                                                    isEndToBegin:=False, _
                                                    isContinue:=True)
         Do Until currentSector = -1
-            Me.m_oCard.getSectorSize(currentSector, sectorSize, 0)
+            Me.m_oCard.getSectorSize(currentSector, blockCount, 0)
             'Go with the block increments
-            For skip = 0 To (sectorSize - 2) ' data range from 00 to 13 of 16 blocks  -- last 2 blocks, DONOT have information on card - information is zero.
-                Array_Buff = Me.m_oCard.getBlock(currentSector, skip, blockResult)
+            For nBlock = 0 To (blockCount - 2) ' data range from 00 to 13 of 16 blocks  -- last 2 blocks, DONOT have information on card - information is zero.
+                Array_Buff = Me.m_oCard.getBlock(currentSector, nBlock, blockResult)
                 If Not blockResult Then
-                    blockResult = CType(Me.m_oReader.mfReadEx(CType(currentSector, Byte), CType(skip, Byte), Array_Buff, -1, 0), Boolean)
+                    blockResult = Me.m_oReader.mfReadEx(CType(currentSector, Byte), CType(nBlock, Byte), Array_Buff, -1, 0)
                 End If
                 If blockResult Then
                     'Analyzing ASCII data
-                    For blockSize = 0 To Array_Buff.Length - 1 '15
+                    For nByte = 0 To Array_Buff.Length - 1 '15
                         If Data_Byte = 0 Then
                             'HEADER
                             'BIT 0 - BIT 5 : LENGTH - ex.000001xx = 1 byte
                             '"000010xx = 2 bytes
-                            Data_Byte = Array_Buff(blockSize) And &H3F
+                            Data_Byte = Array_Buff(nByte) And &H3F
                             'BIT 6 - BIT 7 : DATA TYPE - ex. range is 01 - surname
-                            headerData = CType(CType(Array_Buff(blockSize) And &HC0, Integer) >> 6, MAD.ASCII_DATA_TYPE)
+                            headerData = CType(CType(Array_Buff(nByte) And &HC0, Integer) >> 6, MAD.ASCII_DATA_TYPE)
                             If Data_Byte <= 0 Then 'while uses "Data_Byte - 2" for size of byte array it can't use 0b
                                 'Stop reading
                                 GoTo exitloop
@@ -552,9 +550,9 @@ Public Class MAD
                             ReDim String_Buff(Data_Byte - 2) ' Which is "Dim String_Buff(4)" 
                         Else
                             Data_Index = Data_Index + 1
-                            If ((Data_Byte <> &H3F) AndAlso (Data_Index = Data_Byte)) OrElse ((Data_Byte = &H3F) AndAlso (Array_Buff(blockSize) = &H0)) Then
+                            If ((Data_Byte <> &H3F) AndAlso (Data_Index = Data_Byte)) OrElse ((Data_Byte = &H3F) AndAlso (Array_Buff(nByte) = &H0)) Then
                                 'End in 0
-                                If (Array_Buff(blockSize) = &H0) Then
+                                If (Array_Buff(nByte) = &H0) Then
                                     ' Add this header into array
                                     collectionDataName.Add(headerData)
                                     If dataType = ASCII_DATA_TYPE.NONE Then 'REQUEST ALL DATA -> will be similar as the old Lib/DLL version that will collect everything in data field and seperate by '|' 
@@ -562,7 +560,7 @@ Public Class MAD
                                         '"000000xx = surname = String_Buff(0)    mapping to the first "Data_Index" ------ "000010xx = given name =String_Buff(1)
                                         collectionData.Add(nAsciiEncoding.GetString(String_Buff, 0, String_Buff.Length))
                                         Data_Byte = 0
-                                        asResult = True
+                                        bResult = True
                                         If length > 0 AndAlso collectionData.Count = length Then
                                             GoTo exitloop
                                         End If
@@ -573,7 +571,7 @@ Public Class MAD
                                             '"000000xx = surname = String_Buff(0)    mapping to the first "Data_Index" ------ "000010xx = given name =String_Buff(1)
                                             collectionData.Add(nAsciiEncoding.GetString(String_Buff, 0, String_Buff.Length))
                                             Data_Byte = 0
-                                            asResult = True
+                                            bResult = True
                                             GoTo exitloop
                                         End If
                                     End If
@@ -581,21 +579,21 @@ Public Class MAD
                                     ' A record of another type is passed: the next byte is a header.
                                     Data_Byte = 0
                                 Else
-                                    asResult = False 'this line will not be called if the card is compatible with the standard.  
+                                    bResult = False 'this line will not be called if the card is compatible with the standard.  
                                     Exit Do
                                 End If
                             Else ' continous to add more data 
                                 'continous to add more data 
                                 If Data_Index > String_Buff.Length Then
-                                    asResult = False
+                                    bResult = False
                                     Exit Do
                                 End If
-                                String_Buff(Data_Index - 1) = Array_Buff(blockSize)
+                                String_Buff(Data_Index - 1) = Array_Buff(nByte)
                             End If
                         End If
                     Next
                 Else
-                    asResult = False
+                    bResult = False
                     GoTo exitloop
                 End If
             Next
@@ -605,12 +603,12 @@ Public Class MAD
                                                isContinue:=True)
         Loop
 exitloop:
-        If asResult Then
+        If bResult Then
             szData = CType(collectionData.ToArray(GetType(String)), String())
             dataName = CType(collectionDataName.ToArray(GetType(MAD.ASCII_DATA_TYPE)), MAD.ASCII_DATA_TYPE())
         End If
         nAsciiEncoding = Nothing
-        Return asResult
+        Return bResult
     End Function
 
     Public Function madSetACSIIData(ByVal szAID As String, _
@@ -618,12 +616,11 @@ exitloop:
                                     ByVal dataType() As MAD.ASCII_DATA_TYPE, _
                                     Optional ByVal length As Integer = 0) As Boolean
         Dim result As Boolean = False
-        Dim dataArray(), asyResult() As Byte
+        Dim dataArray(), bytRecord() As Byte
         Dim dataSize, recordIdx As Integer
-        Dim ntAsciiEncoding As ASCIIEncoding
-        Dim returnCode As String() = Nothing
+        Dim oAsciiEncoding As ASCIIEncoding
         dataSize = 0
-        ntAsciiEncoding = New ASCIIEncoding
+        oAsciiEncoding = New ASCIIEncoding
         If (szData IsNot Nothing And dataType IsNot Nothing) AndAlso _
         szData.Length = dataType.Length Then
             If length = 0 Then
@@ -631,17 +628,17 @@ exitloop:
             End If
             For recordIdx = 0 To szData.Length - 1
                 If szData(recordIdx) <> "" Then
-                    dataArray = ntAsciiEncoding.GetBytes(szData(recordIdx))
-                    ReDim asyResult(dataArray.Length + 1)
-                    asyResult(0) = CType(((dataArray.Length + 1) And &H3F) Or ((CType(dataType(recordIdx), Byte) << 6) And &HC0), Byte)
+                    dataArray = oAsciiEncoding.GetBytes(szData(recordIdx))
+                    ReDim bytRecord(dataArray.Length + 1)
+                    bytRecord(0) = CType(((dataArray.Length + 1) And &H3F) Or ((CType(dataType(recordIdx), Byte) << 6) And &HC0), Byte)
                     Array.Copy(sourceArray:=dataArray, _
                                sourceIndex:=0, _
-                               destinationArray:=asyResult, _
+                               destinationArray:=bytRecord, _
                                destinationIndex:=1, _
                                length:=dataArray.Length)
-                    If madSetData(szAID, asyResult, dataSize, 0, False) Then
+                    If madSetData(szAID, bytRecord, dataSize, 0, False) Then
                         result = True
-                        dataSize = dataSize + asyResult.Length
+                        dataSize = dataSize + bytRecord.Length
                     Else
                         result = False
                         Exit For
@@ -797,7 +794,7 @@ exitloop:
 
     Public Function madAssignAID(ByVal szAID As String, ByVal nSecNum As Integer, ByVal nMinSize As Integer, ByVal nMaxSize As Integer, ByVal nSecCount As Integer, ByVal szAdminKey As String, ByVal bCB0 As Byte, ByVal bCB1 As Byte, ByVal bCB2 As Byte, ByVal bCB3 As Byte, Optional ByVal szUserKey As String = MAD_USER_KEY, Optional ByVal isExpand As Boolean = False) As Integer
         Dim bSuccess As Boolean
-        Dim nResult As Boolean = False
+        Dim bResult As Boolean = False
         Dim nAssignCount, nTotalByte, nSecSize, nPercent As Integer
         If m_bIsInitial = False Then madInitial()
         If m_bIsInitial Then
@@ -809,14 +806,14 @@ exitloop:
             m_nLastSectorNum = -1
             nSecNum = madGetNextSectorNum(HexStr(CType(AID_CODE.FREE, Long), 4), False, bSuccess)
             Do Until nSecNum = -1
-                nResult = clearSector(nSecNum)
-                If nResult Then
+                bResult = clearSector(nSecNum)
+                If bResult Then
                     If m_oReader.mfGetWritable(nSecNum, True, szMadAdminKey) Then
-                        nResult = m_oReader.mfAccessCondition(szUserKey, szAdminKey, bCB0, bCB1, bCB2, bCB3)
+                        bResult = m_oReader.mfAccessCondition(szUserKey, szAdminKey, bCB0, bCB1, bCB2, bCB3)
                     Else
-                        nResult = False
+                        bResult = False
                     End If
-                    If nResult Then
+                    If bResult Then
                         m_szAIDs(nSecNum) = szAID
                         nAssignCount = nAssignCount + 1
                         nSecSize = m_oCard.getSectorSize(nSecNum, 0, 0)

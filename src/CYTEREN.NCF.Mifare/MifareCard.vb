@@ -434,17 +434,16 @@ Public Class MifareCard
                 AndAlso bIsAuthenticated Then
             Dim bytLen As Integer
             Dim bytTemp() As Byte
-            Dim m_nBlockSize As Integer = 0
+            Dim nBlockCount As Integer = 0
             If iLength = -1 Then iLength = bytAccess.Length
             ReDim bytTemp(iLength - 1)
             Array.Copy(bytAccess, iStart, bytTemp, 0, iLength)
-            ' The fourth argument receives the sector's block count, not its block size.
-            getBlockIndex(nCurSectorNum, 0, , m_nBlockSize, nOffset)
-            For m_i = 0 To m_nBlockSize - 1
+            getBlockIndex(nCurSectorNum, 0, , nBlockCount, nOffset)
+            For m_i = 0 To nBlockCount - 1
                 ' Spreads the first four access bytes over the blocks. With 4 blocks each block
                 ' gets its own byte. With 16 blocks CInt(15 / 3) = 5, so blocks 0-4 take byte 0,
                 ' 5-9 byte 1, 10-14 byte 2 and block 15 byte 3.
-                bytLen = CInt((m_nBlockSize - 1) / 3)  '一個byte取出的數量
+                bytLen = CInt((nBlockCount - 1) / 3)  '一個byte取出的數量
                 m_bAccHasRead(nOffset + m_i) = True      '目前已讀取
                 m_bytLock(nOffset + m_i) = bytTemp(m_i \ bytLen)
             Next

@@ -469,19 +469,19 @@ Partial Public MustInherit Class clsCommPort
         Set(ByVal Value As String)
             ' Nothing or an empty string changes no setting.
             If Not Value Is Nothing AndAlso Value.Length > 0 Then
-                Dim A() As String
+                Dim szTokens() As String
                 Dim I As Integer
                 Dim dTemp As Double
 
                 ' Tokens are classified by value, not by position. "9600,N,8,1" and
                 ' "N,1,8,9600" give the same result.
-                A = Split(Value, ",")
+                szTokens = Split(Value, ",")
 
                 With m_oSerialPort
-                    For I = 0 To A.Length - 1
+                    For I = 0 To szTokens.Length - 1
 
-                        If IsNumeric(A(I)) Then
-                            dTemp = Convert.ToDouble(A(I))
+                        If IsNumeric(szTokens(I)) Then
+                            dTemp = Convert.ToDouble(szTokens(I))
                             ' The numbers 1, 1.5 and 2 are always taken as stop bits and 4 to
                             ' 8 as data bits. Every other number becomes the baud rate.
                             Select Case dTemp
@@ -502,7 +502,7 @@ Partial Public MustInherit Class clsCommPort
                         Else
                             ' Only the first letter counts, in any case, so "Even" and "e"
                             ' both set even parity. Other letters are ignored.
-                            Select Case Left(A(I).ToUpper, 1)
+                            Select Case Left(szTokens(I).ToUpper, 1)
                                 Case "E"
 
                                     .Parity = System.IO.Ports.Parity.Even
