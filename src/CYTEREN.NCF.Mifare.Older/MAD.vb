@@ -473,9 +473,9 @@ Public Class MAD
         Dim i As Integer
         Dim bytTmpData() As Byte
         Dim bytResult() As Byte = Nothing
-        Dim bTmpSize As Integer
+        Dim nCopied As Integer
 
-        bTmpSize = 0
+        nCopied = 0
         ' With size > 0 the buffer is allocated up front and copies stop once size bytes are
         ' placed. With size 0 it grows by one sector per step.
         If size > 0 Then ReDim bytResult(size - 1)
@@ -500,14 +500,14 @@ Public Class MAD
                         offset = 0
                     Else
                         If size > 0 Then
-                            If bytTmpData.Length + bTmpSize - offset > size Then
-                                If size - bTmpSize + offset > 0 Then
-                                    Array.Copy(bytTmpData, offset, bytResult, bTmpSize, size - bTmpSize)
-                                    bTmpSize = size
+                            If bytTmpData.Length + nCopied - offset > size Then
+                                If size - nCopied + offset > 0 Then
+                                    Array.Copy(bytTmpData, offset, bytResult, nCopied, size - nCopied)
+                                    nCopied = size
                                 End If
                             Else
-                                Array.Copy(bytTmpData, offset, bytResult, bTmpSize, bytTmpData.Length - offset)
-                                bTmpSize = bTmpSize + (bytTmpData.Length - offset)
+                                Array.Copy(bytTmpData, offset, bytResult, nCopied, bytTmpData.Length - offset)
+                                nCopied = nCopied + (bytTmpData.Length - offset)
                             End If
                             offset = 0
                         Else
@@ -650,15 +650,15 @@ Public Class MAD
         Dim nSecIdx, nBlockIdx As Integer
         Dim lstData As New Collections.ArrayList
         Dim lstName As New Collections.ArrayList
-        Dim szLength, rd As Integer
+        Dim nRecordLen, nRecordIdx As Integer
         Dim curType As ASCII_DATA_TYPE
         Dim data() As Byte
         Dim enc As New System.Text.ASCIIEncoding
 
         bRet = False
 
-        szLength = 0
-        rd = 0
+        nRecordLen = 0
+        nRecordIdx = 0
         data = Nothing
         Dim StartIdx As Integer = 0
         nSectorNo = Me.madGetNextSectorNum(szAID, True)
@@ -669,31 +669,31 @@ Public Class MAD
                 If Not bTmp Then bTmp = m_oReader.mfReadEx(CByte(nSectorNo), CByte(nSecIdx), bytBuffer, -1, 0)
                 If bTmp Then
                     For nBlockIdx = 0 To bytBuffer.Length - 1
-                        If szLength = 0 Then
+                        If nRecordLen = 0 Then
                             'first data in block
-                            szLength = bytBuffer(nBlockIdx) And &H3F
+                            nRecordLen = bytBuffer(nBlockIdx) And &H3F
                             ' The header byte holds the length L in bits 0-5 and the type in bits
                             ' 6-7. A header of 0 ends all records.
                             curType = CType((bytBuffer(nBlockIdx) And &HC0) >> 6, ASCII_DATA_TYPE)
-                            If szLength > 0 Then
-                                rd = 0
+                            If nRecordLen > 0 Then
+                                nRecordIdx = 0
                                 ' L - 1 data bytes are collected, and the byte at position L must
                                 ' be zero.
-                                ReDim data(szLength - 2)
+                                ReDim data(nRecordLen - 2)
                             Else
                                 GoTo ReadEnd 'no continue to next block
                             End If
 
                         Else
-                            rd = rd + 1
+                            nRecordIdx = nRecordIdx + 1
                             ' L = &H3F is open-ended: bytes are collected until a zero byte closes
                             ' the record.
-                            If szLength <> &H3F AndAlso rd = szLength Then
+                            If nRecordLen <> &H3F AndAlso nRecordIdx = nRecordLen Then
                                 'nothing to do
-                            ElseIf szLength = &H3F AndAlso bytBuffer(nBlockIdx) = 0 Then
+                            ElseIf nRecordLen = &H3F AndAlso bytBuffer(nBlockIdx) = 0 Then
                                 'nothing to do, and clear szLeng to next record
                             Else
-                                data(rd - 1) = bytBuffer(nBlockIdx)
+                                data(nRecordIdx - 1) = bytBuffer(nBlockIdx)
                                 Continue For
                             End If
 
@@ -707,7 +707,7 @@ Public Class MAD
                                 ' on the way.
                                 If dataType = ASCII_DATA_TYPE.NONE Then
                                     lstData.Add(enc.GetString(data, 0, data.Length))
-                                    szLength = 0
+                                    nRecordLen = 0
 
                                     bRet = True
 
@@ -717,7 +717,7 @@ Public Class MAD
                                 ElseIf curType = dataType Then
                                     lstData.Add(enc.GetString(data, 0, data.Length))
 
-                                    szLength = 0
+                                    nRecordLen = 0
 
                                     bRet = True
 
@@ -726,7 +726,7 @@ Public Class MAD
 
                                 dataSize = dataSize + (data.Length + 2)
                                 ' A record of another type is passed: the next byte is a header.
-                                szLength = 0
+                                nRecordLen = 0
 
                             Else
                                 bRet = False
@@ -763,7 +763,7 @@ ReadEnd:
 
         Dim enc As New System.Text.ASCIIEncoding
 
-        Dim data1(), data() As Byte
+        Dim bytText(), data() As Byte
         Dim i, offset As Integer
         Dim bRet As Boolean
 
@@ -777,15 +777,15 @@ ReadEnd:
 
                 For i = 0 To szData.Length - 1
                     If Not szData(i) = "" Then
-                        data1 = enc.GetBytes(szData(i))
+                        bytText = enc.GetBytes(szData(i))
                         ' The array has n + 2 bytes: header, n text bytes, and a final byte left
                         ' zero as terminator.
-                        ReDim data(data1.Length + 1)
+                        ReDim data(bytText.Length + 1)
                         ' Type goes in the top two bits, text length plus one (the terminator) in
                         ' the low six, as madGetACSIIData reads it. SEX (2) with 5 bytes of text
                         ' gives &H86.
-                        data(0) = ((data1.Length + 1) And &H3F Or ((dataType(i) << 6) And &HC0))
-                        Array.Copy(data1, 0, data, 1, data1.Length)
+                        data(0) = ((bytText.Length + 1) And &H3F Or ((dataType(i) << 6) And &HC0))
+                        Array.Copy(bytText, 0, data, 1, bytText.Length)
 
                         'write
                         If madSetData(szAID, data, offset) Then
