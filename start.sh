@@ -5,7 +5,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-dotnet build -v q -nologo 007_SmaFingerDemo/src/SmaFingerDemo.vbproj >/dev/null
+dotnet build -v q -nologo src/SmaFingerDemo/SmaFingerDemo.vbproj >/dev/null
 dotnet build -v q -nologo stubs/SmaFingerReader/SmaFingerReader.vbproj >/dev/null
 dotnet build -v q -nologo stubs/MifareReader/MifareReader.vbproj >/dev/null
 mkfifo -m 600 "${TMPDIR:-/tmp}/smafinger.$$.in" "${TMPDIR:-/tmp}/mifare.$$.in"
@@ -17,4 +17,4 @@ mono stubs/MifareReader/bin/Debug/net48/MifareReaderStandIn.exe --port 4002 --ca
 mifare=$!
 trap 'kill $finger $mifare 2>/dev/null; rm -f "${TMPDIR:-/tmp}/smafinger.$$.in" "${TMPDIR:-/tmp}/mifare.$$.in"' EXIT
 sleep 1
-mono 007_SmaFingerDemo/src/bin/Debug/net48/SmaFingerDemo.exe
+mono src/SmaFingerDemo/bin/Debug/net48/SmaFingerDemo.exe

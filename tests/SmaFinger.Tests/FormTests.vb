@@ -82,8 +82,8 @@ Public Class FormTests
             oForm.Control(Of TextBox)("txtCMDs").Text = ""
             oForm.Click("cmdQuery2_Click")
 
-            oForm.Click("Button1_Click")
-            oForm.Click("Button2_Click")
+            oForm.Click("cmdBuzzer_Click")
+            oForm.Click("cmdFingerCount_Click")
             Assert.True(oForm.WaitFor(Function() oForm.Messages.Count >= 2))
             Assert.Equal({"True", "0"}, oForm.Messages.Take(2))
 
@@ -93,7 +93,7 @@ Public Class FormTests
 
             oForm.Click("cmdDisconnect_Click")
             Assert.False(oForm.Form.m_oSFReader.PortOpen)
-            oForm.Click("Button3_Click")
+            oForm.Click("cmdRefreshPorts_Click")
             Assert.Contains(FINGER_PORT, oForm.Control(Of ComboBox)("cboCommport").Items.Cast(Of String))
         End Using
     End Sub

@@ -107,16 +107,16 @@ L1:
 	End Sub
 	
 	Private Sub frmTCFinger_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-		Dim iBusy As Boolean
+		Dim bBusy As Boolean
 		' Only the first close attempt is recorded; later attempts measure against it.
 		If m_unloadTime = "" Then m_unloadTime = Now
 		' Once set, the retry paths in the three timers no longer re-enable themselves.
 		m_bCancel = True
-		iBusy = If(m_oSF500x Is Nothing, False, m_oSF500x.IsBusy())
+		bBusy = If(m_oSF500x Is Nothing, False, m_oSF500x.IsBusy())
 		' The close is held back only when the reader is busy and more than 30 seconds have passed
 		' since the first close attempt. The port is then closed and TimerCancel tries the close
 		' again on its next tick.
-		If iBusy And (DateDiff(DateInterval.Second, CDate(m_unloadTime), Now) > 30) Then
+		If bBusy And (DateDiff(DateInterval.Second, CDate(m_unloadTime), Now) > 30) Then
 			m_oSF500x.PortOpen = False
 			e.Cancel = True
 			TimerCancel.Enabled = True
@@ -337,12 +337,12 @@ L1:
 	End Sub
 	
 	Private Sub TimerEnroll_Tick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles TimerEnroll.Tick
-		Dim bCanel As Boolean
+		Dim bCancel As Boolean
 		Dim I As Integer
 		Dim FingerBufferCount As Short
 		
 		
-		bCanel = False
+		bCancel = False
 		
 		' Disabled first so the timer cannot fire again while EnrollFinger blocks or DoEvents
 		' pumps messages; each retry path re-enables it explicitly.
@@ -360,7 +360,7 @@ L1:
 		
 		
 		If m_oSF500x Is Nothing Then
-			bCanel = True
+			bCancel = True
 		Else
 			If m_oSF500x.PortOpen = True Then
 				TimerClear.Enabled = True
@@ -386,10 +386,10 @@ L1:
 								TimerEnroll.Enabled = True
 								' Skips the success block below, so no template is returned after
 								' a failed check.
-								bCanel = True
+								bCancel = True
 							End If
 						End If
-						If bCanel = False Then
+						If bCancel = False Then
 							
 							' The size is recomputed from the buffer; FingerID is always 0 here.
 							With m_oResult

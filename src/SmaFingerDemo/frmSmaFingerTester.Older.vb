@@ -407,7 +407,7 @@ Public Class frmSmaFingerTester
     End Sub
 
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub cmdBuzzer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdBuzzer.Click
         ' OrElse scans for a reader only when the port is closed, as it is after the delete step
         ' or a card issue.
         If m_oSFReader.CommPort.PortOpen OrElse m_oSFReader.AutoScan(-1, -1, m_szSetPort) Then
@@ -418,7 +418,7 @@ Public Class frmSmaFingerTester
 
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+    Private Sub cmdFingerCount_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdFingerCount.Click
         If m_oSFReader.CommPort.PortOpen OrElse m_oSFReader.AutoScan(-1, -1, m_szSetPort) Then
             MsgBox(m_oSFReader.GetFingerCount())
         Else

@@ -245,9 +245,9 @@ Public Class frmSmaFingerTester
 
     Private Sub cmdUserData_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdUserData.Click
         Dim bResult As Boolean
-        Dim uData() As Byte = Nothing
+        Dim bUserData() As Byte = Nothing
         Dim iFingerType As Byte
-        Dim ixIndex As Integer
+        Dim iUserIndex As Integer
         Dim iUserAllocNo As Integer
 
         ' A programmer counts as success without any check.
@@ -258,20 +258,20 @@ Public Class frmSmaFingerTester
             If m_oSFReader.NewStoreFingerFunc Then
                 bResult = False
                 iFingerType = FINGER_NO_FOR_TEST
-                uData = m_bUserData
+                bUserData = m_bUserData
                 ' The lookup runs only when iUserAllocNo comes back above 0. FindFIDEx must then
                 ' return the FID stored earlier.
-                ixIndex = m_oSFReader.GetUserIndex(uData, iUserAllocNo)
+                iUserIndex = m_oSFReader.GetUserIndex(bUserData, iUserAllocNo)
                 If iUserAllocNo > 0 Then
-                    bResult = (m_iFingerID = m_oSFReader.FindFIDEx(iFingerType, uData, True, True))
+                    bResult = (m_iFingerID = m_oSFReader.FindFIDEx(iFingerType, bUserData, True, True))
                 End If
             Else
-                bResult = m_oSFReader.GetUserData(m_iFingerID, iFingerType, uData)
+                bResult = m_oSFReader.GetUserData(m_iFingerID, iFingerType, bUserData)
             End If
 
             If bResult Then
                 ' Compares the hex text of both arrays, so lengths and bytes must both match.
-                bResult = (BitConverter.ToString(uData) = BitConverter.ToString(m_bUserData))
+                bResult = (BitConverter.ToString(bUserData) = BitConverter.ToString(m_bUserData))
             End If
             If bResult Then
                 showResult("Check User Data : FID = " & m_iFingerID)
@@ -309,7 +309,7 @@ Public Class frmSmaFingerTester
 
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub cmdBuzzer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdBuzzer.Click
         If m_oSFReader.PortOpen = False Then
             If m_oSFReader.AutoScan(-1, -1, m_szSetPort, False) = False Then
                 GoTo Reader_Not_Found
@@ -323,7 +323,7 @@ Reader_Not_Found:
         MsgBox("Do not find SmaFinger Reader!", MsgBoxStyle.OkOnly, "No Reader")
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+    Private Sub cmdFingerCount_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdFingerCount.Click
         If m_oSFReader.PortOpen = False Then
             If m_oSFReader.AutoScan(-1, -1, m_szSetPort, False) = False Then
                 GoTo Reader_Not_Found
@@ -1090,7 +1090,7 @@ MySub_End:
         End If
     End Sub
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+    Private Sub cmdRefreshPorts_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdRefreshPorts.Click
         With cboCommport.Items
             ' Clearing drops the selection; no port is selected after a refresh.
             .Clear()

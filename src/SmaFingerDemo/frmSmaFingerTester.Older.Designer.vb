@@ -2,7 +2,7 @@
 Partial Class frmSmaFingerTester
     Inherits System.Windows.Forms.Form
 
-    'Form overrides dispose to clean up the component list.
+    'Form 覆寫 Dispose 以清除元件清單。
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing AndAlso components IsNot Nothing Then
@@ -11,12 +11,11 @@ Partial Class frmSmaFingerTester
         MyBase.Dispose(disposing)
     End Sub
 
-    'Required by the Windows Form Designer
-    Private components As System.ComponentModel.IContainer
+    '為 Windows Form 設計工具的必要項
 
-    'NOTE: The following procedure is required by the Windows Form Designer
-    'It can be modified using the Windows Form Designer.  
-    'Do not modify it using the code editor.
+    '注意:  以下為 Windows Form 設計工具所需的程序
+    '可以使用 Windows Form 設計工具進行修改。
+    '請不要使用程式碼編輯器進行修改。
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
@@ -29,8 +28,8 @@ Partial Class frmSmaFingerTester
         Me.cmdUserData = New System.Windows.Forms.Button()
         Me.cmdIdentifyFP = New System.Windows.Forms.Button()
         Me.txtResult = New System.Windows.Forms.TextBox()
-        Me.Button1 = New System.Windows.Forms.Button()
-        Me.Button2 = New System.Windows.Forms.Button()
+        Me.cmdBuzzer = New System.Windows.Forms.Button()
+        Me.cmdFingerCount = New System.Windows.Forms.Button()
         Me.timerAuto = New System.Windows.Forms.Timer(Me.components)
         Me.grpMifare = New System.Windows.Forms.GroupBox()
         Me.cmdCardIssue = New System.Windows.Forms.Button()
@@ -45,7 +44,6 @@ Partial Class frmSmaFingerTester
         Me.cmdIsFormated = New System.Windows.Forms.Button()
         Me.splitTestTools = New System.Windows.Forms.SplitContainer()
         Me.cmdMultiReaderTest = New System.Windows.Forms.Button()
-        Me.cmdReadFinger = New System.Windows.Forms.Button()
         Me.chkContinuePolling = New System.Windows.Forms.CheckBox()
         Me.chkPollingLog = New System.Windows.Forms.CheckBox()
         Me.Label3 = New System.Windows.Forms.Label()
@@ -59,28 +57,16 @@ Partial Class frmSmaFingerTester
         Me.lstReaders = New System.Windows.Forms.ListBox()
         Me.cmdNormalTest = New System.Windows.Forms.Button()
         Me.timerPolling = New System.Windows.Forms.Timer(Me.components)
-        Me.txtFunc = New System.Windows.Forms.TextBox()
-        Me.txtParams = New System.Windows.Forms.TextBox()
-        Me.cmdQuery = New System.Windows.Forms.Button()
-        Me.cmdDisconnect = New System.Windows.Forms.Button()
-        Me.chkContinue = New System.Windows.Forms.CheckBox()
-        Me.txtCMDs = New System.Windows.Forms.TextBox()
-        Me.cmdQuery2 = New System.Windows.Forms.Button()
-        Me.panelTest = New System.Windows.Forms.Panel()
-        Me.Label4 = New System.Windows.Forms.Label()
-        Me.chkMonitor = New System.Windows.Forms.CheckBox()
-        Me.Button3 = New System.Windows.Forms.Button()
-        Me.chkOnlyTestSet = New System.Windows.Forms.CheckBox()
+        Me.cmdReadFinger = New System.Windows.Forms.Button()
         Me.grpMifare.SuspendLayout()
         Me.splitTestTools.Panel1.SuspendLayout()
         Me.splitTestTools.Panel2.SuspendLayout()
         Me.splitTestTools.SuspendLayout()
-        Me.panelTest.SuspendLayout()
         Me.SuspendLayout()
         '
         'cmdAutoTest
         '
-        Me.cmdAutoTest.Location = New System.Drawing.Point(4, 25)
+        Me.cmdAutoTest.Location = New System.Drawing.Point(3, 4)
         Me.cmdAutoTest.Name = "cmdAutoTest"
         Me.cmdAutoTest.Size = New System.Drawing.Size(91, 23)
         Me.cmdAutoTest.TabIndex = 0
@@ -89,7 +75,7 @@ Partial Class frmSmaFingerTester
         '
         'cmdInfo
         '
-        Me.cmdInfo.Location = New System.Drawing.Point(4, 51)
+        Me.cmdInfo.Location = New System.Drawing.Point(3, 33)
         Me.cmdInfo.Name = "cmdInfo"
         Me.cmdInfo.Size = New System.Drawing.Size(91, 23)
         Me.cmdInfo.TabIndex = 1
@@ -99,7 +85,7 @@ Partial Class frmSmaFingerTester
         'cmdEnrollFP
         '
         Me.cmdEnrollFP.Enabled = False
-        Me.cmdEnrollFP.Location = New System.Drawing.Point(4, 77)
+        Me.cmdEnrollFP.Location = New System.Drawing.Point(3, 62)
         Me.cmdEnrollFP.Name = "cmdEnrollFP"
         Me.cmdEnrollFP.Size = New System.Drawing.Size(91, 23)
         Me.cmdEnrollFP.TabIndex = 2
@@ -109,7 +95,7 @@ Partial Class frmSmaFingerTester
         'cmdVerifyFP
         '
         Me.cmdVerifyFP.Enabled = False
-        Me.cmdVerifyFP.Location = New System.Drawing.Point(4, 103)
+        Me.cmdVerifyFP.Location = New System.Drawing.Point(3, 91)
         Me.cmdVerifyFP.Name = "cmdVerifyFP"
         Me.cmdVerifyFP.Size = New System.Drawing.Size(91, 23)
         Me.cmdVerifyFP.TabIndex = 3
@@ -119,7 +105,7 @@ Partial Class frmSmaFingerTester
         'cmdStoreFP
         '
         Me.cmdStoreFP.Enabled = False
-        Me.cmdStoreFP.Location = New System.Drawing.Point(4, 129)
+        Me.cmdStoreFP.Location = New System.Drawing.Point(3, 120)
         Me.cmdStoreFP.Name = "cmdStoreFP"
         Me.cmdStoreFP.Size = New System.Drawing.Size(91, 23)
         Me.cmdStoreFP.TabIndex = 4
@@ -129,7 +115,7 @@ Partial Class frmSmaFingerTester
         'cmdDeleteFP
         '
         Me.cmdDeleteFP.Enabled = False
-        Me.cmdDeleteFP.Location = New System.Drawing.Point(4, 233)
+        Me.cmdDeleteFP.Location = New System.Drawing.Point(3, 207)
         Me.cmdDeleteFP.Name = "cmdDeleteFP"
         Me.cmdDeleteFP.Size = New System.Drawing.Size(91, 23)
         Me.cmdDeleteFP.TabIndex = 7
@@ -139,7 +125,7 @@ Partial Class frmSmaFingerTester
         'cmdUserData
         '
         Me.cmdUserData.Enabled = False
-        Me.cmdUserData.Location = New System.Drawing.Point(4, 181)
+        Me.cmdUserData.Location = New System.Drawing.Point(3, 178)
         Me.cmdUserData.Name = "cmdUserData"
         Me.cmdUserData.Size = New System.Drawing.Size(91, 23)
         Me.cmdUserData.TabIndex = 6
@@ -149,7 +135,7 @@ Partial Class frmSmaFingerTester
         'cmdIdentifyFP
         '
         Me.cmdIdentifyFP.Enabled = False
-        Me.cmdIdentifyFP.Location = New System.Drawing.Point(4, 155)
+        Me.cmdIdentifyFP.Location = New System.Drawing.Point(3, 149)
         Me.cmdIdentifyFP.Name = "cmdIdentifyFP"
         Me.cmdIdentifyFP.Size = New System.Drawing.Size(91, 23)
         Me.cmdIdentifyFP.TabIndex = 5
@@ -158,35 +144,35 @@ Partial Class frmSmaFingerTester
         '
         'txtResult
         '
-        Me.txtResult.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+        Me.txtResult.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
             Or System.Windows.Forms.AnchorStyles.Left) _
-            Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+            Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
         Me.txtResult.Location = New System.Drawing.Point(127, 12)
         Me.txtResult.Multiline = True
         Me.txtResult.Name = "txtResult"
         Me.txtResult.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
-        Me.txtResult.Size = New System.Drawing.Size(414, 459)
+        Me.txtResult.Size = New System.Drawing.Size(414, 451)
         Me.txtResult.TabIndex = 8
         '
-        'Button1
+        'cmdBuzzer
         '
-        Me.Button1.Location = New System.Drawing.Point(473, 21)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(75, 23)
-        Me.Button1.TabIndex = 9
-        Me.Button1.Text = "Buzzer"
-        Me.Button1.UseVisualStyleBackColor = True
-        Me.Button1.Visible = False
+        Me.cmdBuzzer.Location = New System.Drawing.Point(422, 362)
+        Me.cmdBuzzer.Name = "cmdBuzzer"
+        Me.cmdBuzzer.Size = New System.Drawing.Size(75, 23)
+        Me.cmdBuzzer.TabIndex = 9
+        Me.cmdBuzzer.Text = "Buzzer"
+        Me.cmdBuzzer.UseVisualStyleBackColor = True
+        Me.cmdBuzzer.Visible = False
         '
-        'Button2
+        'cmdFingerCount
         '
-        Me.Button2.Location = New System.Drawing.Point(392, 21)
-        Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(75, 23)
-        Me.Button2.TabIndex = 10
-        Me.Button2.Text = "GetFingerCount"
-        Me.Button2.UseVisualStyleBackColor = True
-        Me.Button2.Visible = False
+        Me.cmdFingerCount.Location = New System.Drawing.Point(341, 362)
+        Me.cmdFingerCount.Name = "cmdFingerCount"
+        Me.cmdFingerCount.Size = New System.Drawing.Size(75, 23)
+        Me.cmdFingerCount.TabIndex = 10
+        Me.cmdFingerCount.Text = "GetFingerCount"
+        Me.cmdFingerCount.UseVisualStyleBackColor = True
+        Me.cmdFingerCount.Visible = False
         '
         'timerAuto
         '
@@ -198,16 +184,16 @@ Partial Class frmSmaFingerTester
         Me.grpMifare.Controls.Add(Me.cmdCardIssue)
         Me.grpMifare.Controls.Add(Me.cmdFormat)
         Me.grpMifare.Controls.Add(Me.cmdAutoScan)
-        Me.grpMifare.Location = New System.Drawing.Point(11, 256)
+        Me.grpMifare.Location = New System.Drawing.Point(3, 236)
         Me.grpMifare.Name = "grpMifare"
-        Me.grpMifare.Size = New System.Drawing.Size(91, 96)
+        Me.grpMifare.Size = New System.Drawing.Size(91, 109)
         Me.grpMifare.TabIndex = 11
         Me.grpMifare.TabStop = False
         Me.grpMifare.Text = "Mifare Card"
         '
         'cmdCardIssue
         '
-        Me.cmdCardIssue.Location = New System.Drawing.Point(6, 69)
+        Me.cmdCardIssue.Location = New System.Drawing.Point(6, 77)
         Me.cmdCardIssue.Name = "cmdCardIssue"
         Me.cmdCardIssue.Size = New System.Drawing.Size(75, 23)
         Me.cmdCardIssue.TabIndex = 2
@@ -216,7 +202,7 @@ Partial Class frmSmaFingerTester
         '
         'cmdFormat
         '
-        Me.cmdFormat.Location = New System.Drawing.Point(6, 42)
+        Me.cmdFormat.Location = New System.Drawing.Point(6, 50)
         Me.cmdFormat.Name = "cmdFormat"
         Me.cmdFormat.Size = New System.Drawing.Size(75, 23)
         Me.cmdFormat.TabIndex = 1
@@ -225,7 +211,7 @@ Partial Class frmSmaFingerTester
         '
         'cmdAutoScan
         '
-        Me.cmdAutoScan.Location = New System.Drawing.Point(6, 13)
+        Me.cmdAutoScan.Location = New System.Drawing.Point(6, 21)
         Me.cmdAutoScan.Name = "cmdAutoScan"
         Me.cmdAutoScan.Size = New System.Drawing.Size(75, 23)
         Me.cmdAutoScan.TabIndex = 0
@@ -234,9 +220,10 @@ Partial Class frmSmaFingerTester
         '
         'progBar
         '
-        Me.progBar.Location = New System.Drawing.Point(0, 0)
+        Me.progBar.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
+        Me.progBar.Location = New System.Drawing.Point(12, 447)
         Me.progBar.Name = "progBar"
-        Me.progBar.Size = New System.Drawing.Size(553, 16)
+        Me.progBar.Size = New System.Drawing.Size(91, 15)
         Me.progBar.TabIndex = 2
         '
         'cboCommport
@@ -258,7 +245,7 @@ Partial Class frmSmaFingerTester
         '
         'cmdReadBlock
         '
-        Me.cmdReadBlock.Location = New System.Drawing.Point(473, 49)
+        Me.cmdReadBlock.Location = New System.Drawing.Point(422, 414)
         Me.cmdReadBlock.Name = "cmdReadBlock"
         Me.cmdReadBlock.Size = New System.Drawing.Size(75, 23)
         Me.cmdReadBlock.TabIndex = 14
@@ -268,7 +255,7 @@ Partial Class frmSmaFingerTester
         '
         'cmdWriteBlock
         '
-        Me.cmdWriteBlock.Location = New System.Drawing.Point(392, 49)
+        Me.cmdWriteBlock.Location = New System.Drawing.Point(341, 414)
         Me.cmdWriteBlock.Name = "cmdWriteBlock"
         Me.cmdWriteBlock.Size = New System.Drawing.Size(75, 23)
         Me.cmdWriteBlock.TabIndex = 15
@@ -278,7 +265,7 @@ Partial Class frmSmaFingerTester
         '
         'cmdChangeLED
         '
-        Me.cmdChangeLED.Location = New System.Drawing.Point(311, 22)
+        Me.cmdChangeLED.Location = New System.Drawing.Point(260, 414)
         Me.cmdChangeLED.Name = "cmdChangeLED"
         Me.cmdChangeLED.Size = New System.Drawing.Size(75, 23)
         Me.cmdChangeLED.TabIndex = 16
@@ -288,9 +275,9 @@ Partial Class frmSmaFingerTester
         '
         'cmdIsFormated
         '
-        Me.cmdIsFormated.Location = New System.Drawing.Point(311, 49)
+        Me.cmdIsFormated.Location = New System.Drawing.Point(157, 414)
         Me.cmdIsFormated.Name = "cmdIsFormated"
-        Me.cmdIsFormated.Size = New System.Drawing.Size(75, 23)
+        Me.cmdIsFormated.Size = New System.Drawing.Size(97, 23)
         Me.cmdIsFormated.TabIndex = 17
         Me.cmdIsFormated.Text = "Check Format"
         Me.cmdIsFormated.UseVisualStyleBackColor = True
@@ -304,10 +291,8 @@ Partial Class frmSmaFingerTester
         '
         'splitTestTools.Panel1
         '
-        Me.splitTestTools.Panel1.Controls.Add(Me.chkOnlyTestSet)
         Me.splitTestTools.Panel1.Controls.Add(Me.cmdMultiReaderTest)
         Me.splitTestTools.Panel1.Controls.Add(Me.grpMifare)
-        Me.splitTestTools.Panel1.Controls.Add(Me.cmdReadFinger)
         Me.splitTestTools.Panel1.Controls.Add(Me.cmdAutoTest)
         Me.splitTestTools.Panel1.Controls.Add(Me.cmdInfo)
         Me.splitTestTools.Panel1.Controls.Add(Me.cmdEnrollFP)
@@ -339,22 +324,12 @@ Partial Class frmSmaFingerTester
         '
         'cmdMultiReaderTest
         '
-        Me.cmdMultiReaderTest.Location = New System.Drawing.Point(3, 353)
+        Me.cmdMultiReaderTest.Location = New System.Drawing.Point(3, 349)
         Me.cmdMultiReaderTest.Name = "cmdMultiReaderTest"
         Me.cmdMultiReaderTest.Size = New System.Drawing.Size(91, 23)
         Me.cmdMultiReaderTest.TabIndex = 12
         Me.cmdMultiReaderTest.Text = "MultiReader >>"
         Me.cmdMultiReaderTest.UseVisualStyleBackColor = True
-        '
-        'cmdReadFinger
-        '
-        Me.cmdReadFinger.Enabled = False
-        Me.cmdReadFinger.Location = New System.Drawing.Point(4, 207)
-        Me.cmdReadFinger.Name = "cmdReadFinger"
-        Me.cmdReadFinger.Size = New System.Drawing.Size(90, 23)
-        Me.cmdReadFinger.TabIndex = 19
-        Me.cmdReadFinger.Text = "GetFingerTemp"
-        Me.cmdReadFinger.UseVisualStyleBackColor = True
         '
         'chkContinuePolling
         '
@@ -471,202 +446,42 @@ Partial Class frmSmaFingerTester
         '
         Me.timerPolling.Enabled = True
         '
-        'txtFunc
+        'cmdReadFinger
         '
-        Me.txtFunc.Location = New System.Drawing.Point(8, 90)
-        Me.txtFunc.Name = "txtFunc"
-        Me.txtFunc.Size = New System.Drawing.Size(68, 22)
-        Me.txtFunc.TabIndex = 20
-        '
-        'txtParams
-        '
-        Me.txtParams.Location = New System.Drawing.Point(82, 90)
-        Me.txtParams.Name = "txtParams"
-        Me.txtParams.Size = New System.Drawing.Size(100, 22)
-        Me.txtParams.TabIndex = 21
-        '
-        'cmdQuery
-        '
-        Me.cmdQuery.Location = New System.Drawing.Point(188, 90)
-        Me.cmdQuery.Name = "cmdQuery"
-        Me.cmdQuery.Size = New System.Drawing.Size(75, 23)
-        Me.cmdQuery.TabIndex = 22
-        Me.cmdQuery.Text = "Query"
-        Me.cmdQuery.UseVisualStyleBackColor = True
-        '
-        'cmdDisconnect
-        '
-        Me.cmdDisconnect.Location = New System.Drawing.Point(14, 448)
-        Me.cmdDisconnect.Name = "cmdDisconnect"
-        Me.cmdDisconnect.Size = New System.Drawing.Size(89, 23)
-        Me.cmdDisconnect.TabIndex = 13
-        Me.cmdDisconnect.Text = "Disconnect"
-        Me.cmdDisconnect.UseVisualStyleBackColor = True
-        '
-        'chkContinue
-        '
-        Me.chkContinue.AutoSize = True
-        Me.chkContinue.Location = New System.Drawing.Point(188, 68)
-        Me.chkContinue.Name = "chkContinue"
-        Me.chkContinue.Size = New System.Drawing.Size(64, 16)
-        Me.chkContinue.TabIndex = 23
-        Me.chkContinue.Text = "continue"
-        Me.chkContinue.UseVisualStyleBackColor = True
-        '
-        'txtCMDs
-        '
-        Me.txtCMDs.Location = New System.Drawing.Point(8, 22)
-        Me.txtCMDs.Multiline = True
-        Me.txtCMDs.Name = "txtCMDs"
-        Me.txtCMDs.Size = New System.Drawing.Size(174, 63)
-        Me.txtCMDs.TabIndex = 24
-        '
-        'cmdQuery2
-        '
-        Me.cmdQuery2.Location = New System.Drawing.Point(188, 22)
-        Me.cmdQuery2.Name = "cmdQuery2"
-        Me.cmdQuery2.Size = New System.Drawing.Size(75, 23)
-        Me.cmdQuery2.TabIndex = 25
-        Me.cmdQuery2.Text = "Query 2"
-        Me.cmdQuery2.UseVisualStyleBackColor = True
-        '
-        'panelTest
-        '
-        Me.panelTest.Controls.Add(Me.Label4)
-        Me.panelTest.Controls.Add(Me.txtCMDs)
-        Me.panelTest.Controls.Add(Me.cmdIsFormated)
-        Me.panelTest.Controls.Add(Me.cmdQuery2)
-        Me.panelTest.Controls.Add(Me.progBar)
-        Me.panelTest.Controls.Add(Me.cmdChangeLED)
-        Me.panelTest.Controls.Add(Me.cmdWriteBlock)
-        Me.panelTest.Controls.Add(Me.txtFunc)
-        Me.panelTest.Controls.Add(Me.cmdReadBlock)
-        Me.panelTest.Controls.Add(Me.txtParams)
-        Me.panelTest.Controls.Add(Me.chkContinue)
-        Me.panelTest.Controls.Add(Me.cmdQuery)
-        Me.panelTest.Controls.Add(Me.Button1)
-        Me.panelTest.Controls.Add(Me.Button2)
-        Me.panelTest.Dock = System.Windows.Forms.DockStyle.Bottom
-        Me.panelTest.Location = New System.Drawing.Point(0, 476)
-        Me.panelTest.Name = "panelTest"
-        Me.panelTest.Size = New System.Drawing.Size(553, 120)
-        Me.panelTest.TabIndex = 26
-        '
-        'Label4
-        '
-        Me.Label4.AutoSize = True
-        Me.Label4.Location = New System.Drawing.Point(188, 48)
-        Me.Label4.Name = "Label4"
-        Me.Label4.Size = New System.Drawing.Size(117, 12)
-        Me.Label4.TabIndex = 26
-        Me.Label4.Text = "Type ""[Cmd],[Params]"""
-        '
-        'chkMonitor
-        '
-        Me.chkMonitor.AutoSize = True
-        Me.chkMonitor.Location = New System.Drawing.Point(401, 12)
-        Me.chkMonitor.Name = "chkMonitor"
-        Me.chkMonitor.Size = New System.Drawing.Size(140, 16)
-        Me.chkMonitor.TabIndex = 26
-        Me.chkMonitor.Text = "Monitor Communication"
-        Me.chkMonitor.UseVisualStyleBackColor = True
-        '
-        'Button3
-        '
-        Me.Button3.Location = New System.Drawing.Point(106, 396)
-        Me.Button3.Name = "Button3"
-        Me.Button3.Size = New System.Drawing.Size(12, 23)
-        Me.Button3.TabIndex = 27
-        Me.Button3.Text = "..."
-        Me.Button3.UseVisualStyleBackColor = True
-        '
-        'chkOnlyTestSet
-        '
-        Me.chkOnlyTestSet.AutoSize = True
-        Me.chkOnlyTestSet.Location = New System.Drawing.Point(0, 3)
-        Me.chkOnlyTestSet.Name = "chkOnlyTestSet"
-        Me.chkOnlyTestSet.Size = New System.Drawing.Size(123, 16)
-        Me.chkOnlyTestSet.TabIndex = 20
-        Me.chkOnlyTestSet.Text = "only connect selected"
-        Me.chkOnlyTestSet.UseVisualStyleBackColor = True
+        Me.cmdReadFinger.Location = New System.Drawing.Point(260, 361)
+        Me.cmdReadFinger.Name = "cmdReadFinger"
+        Me.cmdReadFinger.Size = New System.Drawing.Size(75, 23)
+        Me.cmdReadFinger.TabIndex = 19
+        Me.cmdReadFinger.Text = "GetFingerTemp"
+        Me.cmdReadFinger.UseVisualStyleBackColor = True
+        Me.cmdReadFinger.Visible = False
         '
         'frmSmaFingerTester
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(553, 596)
-        Me.Controls.Add(Me.Button3)
-        Me.Controls.Add(Me.chkMonitor)
-        Me.Controls.Add(Me.panelTest)
+        Me.ClientSize = New System.Drawing.Size(553, 475)
+        Me.Controls.Add(Me.cmdReadFinger)
         Me.Controls.Add(Me.splitTestTools)
+        Me.Controls.Add(Me.cmdIsFormated)
+        Me.Controls.Add(Me.cmdChangeLED)
+        Me.Controls.Add(Me.cmdWriteBlock)
+        Me.Controls.Add(Me.cmdReadBlock)
         Me.Controls.Add(Me.cmdConnect)
         Me.Controls.Add(Me.cboCommport)
+        Me.Controls.Add(Me.progBar)
+        Me.Controls.Add(Me.cmdFingerCount)
+        Me.Controls.Add(Me.cmdBuzzer)
         Me.Controls.Add(Me.txtResult)
-        Me.Controls.Add(Me.cmdDisconnect)
         Me.Name = "frmSmaFingerTester"
         Me.Text = "Test SmaFinger"
         Me.grpMifare.ResumeLayout(False)
         Me.splitTestTools.Panel1.ResumeLayout(False)
-        Me.splitTestTools.Panel1.PerformLayout()
         Me.splitTestTools.Panel2.ResumeLayout(False)
         Me.splitTestTools.Panel2.PerformLayout()
         Me.splitTestTools.ResumeLayout(False)
-        Me.panelTest.ResumeLayout(False)
-        Me.panelTest.PerformLayout()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
     End Sub
-    Friend WithEvents cmdAutoTest As System.Windows.Forms.Button
-    Friend WithEvents cmdInfo As System.Windows.Forms.Button
-    Friend WithEvents cmdEnrollFP As System.Windows.Forms.Button
-    Friend WithEvents cmdVerifyFP As System.Windows.Forms.Button
-    Friend WithEvents cmdStoreFP As System.Windows.Forms.Button
-    Friend WithEvents cmdDeleteFP As System.Windows.Forms.Button
-    Friend WithEvents cmdUserData As System.Windows.Forms.Button
-    Friend WithEvents cmdIdentifyFP As System.Windows.Forms.Button
-    Friend WithEvents txtResult As System.Windows.Forms.TextBox
-    Friend WithEvents Button1 As System.Windows.Forms.Button
-    Friend WithEvents Button2 As System.Windows.Forms.Button
-    Friend WithEvents timerAuto As System.Windows.Forms.Timer
-    Friend WithEvents grpMifare As System.Windows.Forms.GroupBox
-    Friend WithEvents cmdAutoScan As System.Windows.Forms.Button
-    Friend WithEvents cmdFormat As System.Windows.Forms.Button
-    Friend WithEvents progBar As System.Windows.Forms.ProgressBar
-    Friend WithEvents cmdCardIssue As System.Windows.Forms.Button
-    Friend WithEvents cboCommport As System.Windows.Forms.ComboBox
-    Friend WithEvents cmdConnect As System.Windows.Forms.Button
-    Friend WithEvents cmdReadBlock As System.Windows.Forms.Button
-    Friend WithEvents cmdWriteBlock As System.Windows.Forms.Button
-    Friend WithEvents cmdChangeLED As System.Windows.Forms.Button
-    Friend WithEvents cmdIsFormated As System.Windows.Forms.Button
-    Friend WithEvents splitTestTools As System.Windows.Forms.SplitContainer
-    Friend WithEvents cmdMultiReaderTest As System.Windows.Forms.Button
-    Friend WithEvents cmdNormalTest As System.Windows.Forms.Button
-    Friend WithEvents cmdAddReader As System.Windows.Forms.Button
-    Friend WithEvents txtXIDNo As System.Windows.Forms.TextBox
-    Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents lstReaders As System.Windows.Forms.ListBox
-    Friend WithEvents cmdGetData As System.Windows.Forms.Button
-    Friend WithEvents cmdPolling As System.Windows.Forms.Button
-    Friend WithEvents Label3 As System.Windows.Forms.Label
-    Friend WithEvents txtInterval As System.Windows.Forms.TextBox
-    Friend WithEvents Label2 As System.Windows.Forms.Label
-    Friend WithEvents timerPolling As System.Windows.Forms.Timer
-    Friend WithEvents chkPollingLog As System.Windows.Forms.CheckBox
-    Friend WithEvents chkContinuePolling As System.Windows.Forms.CheckBox
-    Friend WithEvents cmdReadFinger As System.Windows.Forms.Button
-    Friend WithEvents txtFunc As System.Windows.Forms.TextBox
-    Friend WithEvents txtParams As System.Windows.Forms.TextBox
-    Friend WithEvents cmdQuery As System.Windows.Forms.Button
-    Friend WithEvents cmdDisconnect As System.Windows.Forms.Button
-    Friend WithEvents chkContinue As System.Windows.Forms.CheckBox
-    Friend WithEvents txtCMDs As System.Windows.Forms.TextBox
-    Friend WithEvents cmdQuery2 As System.Windows.Forms.Button
-    Friend WithEvents panelTest As System.Windows.Forms.Panel
-    Friend WithEvents chkMonitor As System.Windows.Forms.CheckBox
-    Friend WithEvents Label4 As System.Windows.Forms.Label
-    Friend WithEvents Button3 As System.Windows.Forms.Button
-    Friend WithEvents chkOnlyTestSet As System.Windows.Forms.CheckBox
-
 End Class
