@@ -865,8 +865,8 @@ Public Class GNetPlusProtocol
                     Exit For
                 End If
                 iChunkStart = oPkg.LBound
-                ' The two bytes at LBound take this chunk's address. Query then sends them plus iChunkLen
-                ' data bytes as one slice of the same buffer.
+                ' The two bytes at LBound take this chunk's address. Query then sends them plus
+                ' iChunkLen data bytes as one slice of the same buffer.
                 oPkg.Buffer(iChunkStart) = CByte((iChunkAddr >> 8) And &HFF) 'MSB first
                 oPkg.Buffer(iChunkStart + 1) = CByte(iChunkAddr And &HFF)
                 bResult = Query(&HA, oPkg.Buffer, iChunkLen + 2, iChunkStart)

@@ -451,8 +451,8 @@ Public Class MAD
                                    destinationIndex:=offset, _
                                    length:=blockSize - offset)
                                 bResult = Me.m_oReader.mfWriteEx(CType(currentSector, Byte), _
-                                                                        CType(nBlock, Byte), _
-                                                                        dataResult, -1, 0)
+                                                                 CType(nBlock, Byte), _
+                                                                 dataResult, -1, 0)
                                 If Not bResult Then
                                     Exit Do
                                 End If
@@ -478,8 +478,8 @@ Public Class MAD
 
 
                                 bResult = Me.m_oReader.mfWriteEx(CType(currentSector, Byte), _
-                                                                        CType(nBlock, Byte), _
-                                                                        dataResult, -1, 0)
+                                                                 CType(nBlock, Byte), _
+                                                                 dataResult, -1, 0)
                                 If Not bResult Then
                                     Exit Do
                                 End If

@@ -715,7 +715,8 @@ Public Class SFReader
 
         iFID = -1
         iLength = bUserData.Length
-        ' User data must be 1 to 14 bytes. Otherwise nothing is sent and -1 is returned. A Nothing array throws.
+        ' User data must be 1 to 14 bytes. Otherwise nothing is sent and -1 is returned. A
+        ' Nothing array throws.
         If iLength > 0 And iLength < 15 Then
             Call Me.AutoMode(False)
 
@@ -1212,8 +1213,8 @@ Public Class SFReader
                 Return m_bUserData
             End Get
             Set(ByVal value As Byte())
-                ' Cuts data to 14 bytes and shrinks the array to the given length. An empty array gives an empty store.
-                ' bLength is not updated here.
+                ' Cuts data to 14 bytes and shrinks the array to the given length. An empty array
+                ' gives an empty store. bLength is not updated here.
                 Dim iLength As Integer
 
                 m_bUserData = Nothing
